@@ -89,7 +89,7 @@ namespace SDRClient
         uint getCompressionRatio([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
                         String targetSystem,
-                        out UInt32 ratio);
+                        ref UInt32 ratio);
 
         uint setCompressionRatio([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
@@ -99,7 +99,7 @@ namespace SDRClient
         uint getBandwidthLimit([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
                         String targetSystem,
-                        out UInt32 limit);
+                        ref UInt32 limit);
 
         uint setBandwidthLimit([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
@@ -108,7 +108,7 @@ namespace SDRClient
 
         uint getDontFlushAsyncQueue([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
-                        out UInt32 enabled);
+                        ref UInt32 enabled);
 
         uint setDontFlushAsyncQueue([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
@@ -147,7 +147,7 @@ namespace SDRClient
 
         uint getSnapshotLocation([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,
-                        out String location);
+                        ref String location);
 
         uint setSnapshotLocation([MarshalAs(UnmanagedType.U2)]
                         Char driveLetter,

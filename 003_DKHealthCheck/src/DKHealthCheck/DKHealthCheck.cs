@@ -8,7 +8,6 @@ using DorneVik.DAO.Impl.DataReplication;
 
 using log4net;
 using log4net.Config;
-using DorneVik.DAO.DrClientBase;
 
 namespace DKHealthCheck
 {
@@ -24,9 +23,8 @@ namespace DKHealthCheck
             // The log4net config file is looked up next to the executable, not in the working
             // directory, so the tool reads the same config from any launch folder.
             string exePath = Assembly.GetExecutingAssembly().Location;
-            // Cuts at the last backslash, so only a Windows-style path is handled; a path without
-            // one makes LastIndexOf return -1 and Substring throw.
-            exePath = exePath.Substring(0, exePath.LastIndexOf('\\'));
+            // The folder of the executable, whichever separator the platform's paths use.
+            exePath = Path.GetDirectoryName(exePath);
             // ConfigureAndWatch reloads the logging config if the file changes while the tool
             // runs.
             log4net.Config.XmlConfigurator.ConfigureAndWatch(new FileInfo(exePath + "\\DKHealthCheck.log4net.Config.xml"));

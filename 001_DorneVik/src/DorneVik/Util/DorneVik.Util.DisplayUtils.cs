@@ -1,4 +1,4 @@
-using SDRService.Properties;
+using SDRServiceLibrary.Properties;
 using System;
 using System.Text;
 using log4net;

@@ -1,4 +1,4 @@
-namespace SDRService.Properties {
+namespace SDRServiceLibrary.Properties {
     using System;
     
     

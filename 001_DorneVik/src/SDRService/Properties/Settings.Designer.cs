@@ -1,4 +1,4 @@
-namespace SDRService.Properties {
+namespace SDRServiceLibrary.Properties {
     
     
     [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]

@@ -1015,12 +1015,12 @@ namespace DorneVik.DAO.Impl.DataReplication
             {
                 // The message template is looked up by the key "CONFIG_ERROR_" followed by the
                 // error type.
-                var msg = global::SDRService.Properties.ConfigErrors.ResourceManager.GetString("CONFIG_ERROR_" + errorTypeAndArgs.Key);
+                var msg = global::SDRServiceLibrary.Properties.ConfigErrors.ResourceManager.GetString("CONFIG_ERROR_" + errorTypeAndArgs.Key);
                 for (int i = 0; i < errorTypeAndArgs.Value.Count; i++)
                 {
-                    // Placeholders are numbered from 1, so argument i fills "{i+1}". For example,
-                    // args ["C","D"] replace "{1}" with C and "{2}" with D.
-                    String magicSentinel = "{" + (i + 1) + "}";
+                    // Placeholders are numbered from 0, so argument i fills "{i}". For example,
+                    // args ["C","D"] replace "{0}" with C and "{1}" with D.
+                    String magicSentinel = "{" + i + "}";
                     msg = msg.Replace(magicSentinel, errorTypeAndArgs.Value[i]);
                 }
 
