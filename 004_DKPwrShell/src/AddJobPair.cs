@@ -88,7 +88,7 @@ namespace DKPwrShell
                          new ClientLibEmServicePrototypeFactory());
             // The job is read and updated through Node1Name, so that node must already know the
             // job.
-            Job job = sdrService.retrieveJob(_Node1Name, _JobID);
+            DorneVik.Model.DataReplication.Job job = sdrService.retrieveJob(_Node1Name, _JobID);
 
             EndpointPair EP = new EndpointPair();
             EP.LeftServerName = _Node1Name;

@@ -33,7 +33,7 @@ namespace DKPwrShell
             SDRService sdrService;
             sdrService = new ClientLibrarySDRService(
                          new ClientLibEmServicePrototypeFactory());
-            Job job = sdrService.retrieveJob(_Node, _JobID);
+            DorneVik.Model.DataReplication.Job job = sdrService.retrieveJob(_Node, _JobID);
             // The job record itself is kept; only its volume list is cleared before the update.
             job.Volumes.Clear();
             sdrService.updateJob(Node, job);

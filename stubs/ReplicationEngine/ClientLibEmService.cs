@@ -233,13 +233,7 @@ namespace SDRClient
 
         public uint setCompressionRatio(Char driveLetter, String targetSystem, UInt32 ratio)
         {
-            return OnMirrors(driveLetter, targetSystem, (state, v, t) =>
-            {
-                VolumeState peer;
-                TargetState back = Peer(state, v, t, out peer);
-                t.Compression = ratio;
-                if (back != null) back.Compression = ratio;
-            });
+            return OnBothEnds(driveLetter, targetSystem, t => t.Compression = ratio);
         }
 
         public uint getBandwidthLimit(Char driveLetter, String targetSystem, ref UInt32 limit)
@@ -252,13 +246,7 @@ namespace SDRClient
 
         public uint setBandwidthLimit(Char driveLetter, String targetSystem, UInt32 limit)
         {
-            return OnMirrors(driveLetter, targetSystem, (state, v, t) =>
-            {
-                VolumeState peer;
-                TargetState back = Peer(state, v, t, out peer);
-                t.Bandwidth = limit;
-                if (back != null) back.Bandwidth = limit;
-            });
+            return OnBothEnds(driveLetter, targetSystem, t => t.Bandwidth = limit);
         }
 
         public uint getDontFlushAsyncQueue(Char driveLetter, ref UInt32 enabled)
@@ -456,18 +444,29 @@ namespace SDRClient
             });
         }
 
-        /// <summary>The mirrors of a volume to the target system, or to every target when it is null.</summary>
+        /// <summary>The mirrors of a volume to the target system, or to every target when it is null or empty.</summary>
         private uint OnMirrors(char letter, string targetSystem, Action<EngineState, VolumeState, TargetState> work, bool change = true)
         {
             return OnVolume(change, letter, (state, s, v) =>
             {
-                List<TargetState> mirrors = v.Targets.Where(t => targetSystem == null || state.SameServer(t.System, targetSystem)).ToList();
+                List<TargetState> mirrors = v.Targets.Where(t => String.IsNullOrEmpty(targetSystem) || state.SameServer(t.System, targetSystem)).ToList();
                 if (mirrors.Count == 0)
                 {
                     return ERROR_NOT_FOUND;
                 }
                 mirrors.ForEach(t => work(state, v, t));
                 return 0u;
+            });
+        }
+
+        private uint OnBothEnds(char letter, string targetSystem, Action<TargetState> set)
+        {
+            return OnMirrors(letter, targetSystem, (state, v, t) =>
+            {
+                VolumeState peer;
+                TargetState back = Peer(state, v, t, out peer);
+                set(t);
+                if (back != null) set(back);
             });
         }
 
