@@ -317,7 +317,6 @@ Public Class FormMain
 
     Private Sub FormMain_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
-        Application.Exit()
         End
 
     End Sub

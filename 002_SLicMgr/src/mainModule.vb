@@ -1432,6 +1432,7 @@ Module mainModule
         bInCloud = False
 
         services = ServiceController.GetServices()
+        If services Is Nothing Then Exit Function
         For Each svc In services
             If svc.ServiceName = "WindowsAzureGuestAgent" Or svc.ServiceName = "WindowsAzureTelemetryService" Or _
                svc.ServiceName = "EC2.Config" Or svc.ServiceName = "AmazonSSMAgent" Then
