@@ -836,9 +836,10 @@ namespace EmTray
         private static void _initLogging()
         {
             string loc = Assembly.GetExecutingAssembly().Location;
-            // Keeps the assembly's directory, so the log4net config is read from beside the
-            // executable. ConfigureAndWatch picks up edits without a restart.
-            loc = loc.Substring(0, loc.LastIndexOf('\\'));
+            // Keeps the assembly's directory, whichever separator the platform's paths use, so the
+            // log4net config is read from beside the executable. ConfigureAndWatch picks up edits
+            // without a restart.
+            loc = Path.GetDirectoryName(loc);
             log4net.Config.XmlConfigurator.ConfigureAndWatch(new FileInfo(loc + @"\EmTray.log4net.Config.xml"));
         }
 
@@ -850,20 +851,18 @@ namespace EmTray
         {
             _dispStateDefs = new Dictionary<DisplayState, List<MirrorState>>();
             _dispStateDefs[DisplayState.normal] = new List<MirrorState> {
-                    MirrorState.Replicating,
-                    MirrorState.Mirroring
+                    MirrorState.Mirror
                 };
             _dispStateDefs[DisplayState.resync] = new List<MirrorState> {
-                MirrorState.ResyncRequested,
+                MirrorState.Resync,
                 MirrorState.Paused
             };
             _dispStateDefs[DisplayState.attention] = new List<MirrorState> {
-                MirrorState.NeedsResync,
                 MirrorState.ResyncPending
             };
             _dispStateDefs[DisplayState.error] = new List<MirrorState>{
-                MirrorState.Unmirrorable,
-                MirrorState.Unknown
+                MirrorState.Broken,
+                MirrorState.Invalid
             };
         }
 

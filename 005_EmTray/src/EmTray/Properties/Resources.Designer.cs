@@ -309,7 +309,7 @@ namespace EmTray.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to enter refresh rate (milliseconds).
+        ///   Looks up a localized string similar to enter refresh rate (seconds).
         /// </summary>
         internal static string SET_REFRESH_RATE_PROMPT {
             get {
