@@ -70,7 +70,7 @@ namespace SDRClient
 
         public uint getVolumeInfo(Char volumeLetter, EmVolumeInfo volumeInfo)
         {
-            return OnVolume(false, volumeLetter, (state, s, v) => v.Online ? Fill(v, volumeInfo) : ERROR_NOT_READY);
+            return OnVolume(false, volumeLetter, (state, s, v) => v.Online ? Fill(state, s, v, volumeInfo) : ERROR_NOT_READY);
         }
 
         public unsafe void populateVolumeInfo(_EMCTRL_VOL_INFO_2* rawVolumeInfo, _EMCTRL_RESYNC_STATUS* rawResyncStatus, BaseEmVolumeInfo baseVolInfo, EmVolumeInfo volumeInfo)
@@ -89,7 +89,7 @@ namespace SDRClient
                 foreach (VolumeState v in s.Volumes)
                 {
                     var info = new EmVolumeInfo();
-                    Fill(v, info);
+                    Fill(state, s, v, info);
                     volInfoList.Add(info);
                 }
                 return 0u;
@@ -339,9 +339,14 @@ namespace SDRClient
             return OnJob(true, job, (state, stored) => { state.Jobs.Remove(stored); });
         }
 
+        /// <summary>A job updated to no endpoints at all is deleted.</summary>
         public uint updateJob(EmJob job)
         {
-            return OnJob(true, job, (state, stored) => { FromEmJob(job, stored); });
+            return OnJob(true, job, (state, stored) =>
+            {
+                FromEmJob(job, stored);
+                if (stored.Endpoints.Count == 0) state.Jobs.Remove(stored);
+            });
         }
 
         /// <summary>
@@ -522,10 +527,17 @@ namespace SDRClient
             }
         }
 
-        private static uint Fill(VolumeState v, EmVolumeInfo info)
+        /// <summary>
+        /// A volume that a job names as the shared ("D") partner of a volume with a role is locked
+        /// behind it and reports itself a target.
+        /// </summary>
+        private static uint Fill(EngineState state, ServerState s, VolumeState v, EmVolumeInfo info)
         {
+            bool shared = state.Jobs.SelectMany(j => j.Endpoints).Any(e => e.SyncType == "D" &&
+                state.FindServer(e.RightServerName) == s && e.RightVolumePath.StartsWith(v.Letter, StringComparison.OrdinalIgnoreCase) &&
+                HasRole(state, e.LeftServerName, e.LeftVolumePath));
             info.VolumeLetter = Char.ToUpperInvariant(v.Letter[0]);
-            info.MirrorRole = (int)v.Role;
+            info.MirrorRole = (int)(v.Role == VolumeRole.None && shared ? VolumeRole.Target : v.Role);
             info.VolumeLabel = v.Label;
             info.VolumeFileSystem = v.FileSystem;
             info.TotalSpace = v.Size;
@@ -546,6 +558,13 @@ namespace SDRClient
                 }
             }).ToList();
             return 0;
+        }
+
+        private static bool HasRole(EngineState state, string serverName, string path)
+        {
+            ServerState server = state.FindServer(serverName);
+            VolumeState volume = server == null || path.Length == 0 ? null : server.FindVolume(path[0]);
+            return volume != null && volume.Role != VolumeRole.None;
         }
 
         private static ulong Seconds(DateTime time)

@@ -134,7 +134,7 @@ namespace SDRClient.Engine
         }
 
         /// <summary>
-        /// A server is named by its name, one of its addresses, or - for the one marked Local -
+        /// A server is named by its name, its DNS name, one of its addresses, or - for the one marked Local -
         /// by ".", "localhost", a loopback address or this machine's host name.
         /// </summary>
         public ServerState FindServer(string name)
@@ -189,7 +189,7 @@ namespace SDRClient.Engine
 
         public bool Answers(string name)
         {
-            return String.Equals(Name, name, StringComparison.OrdinalIgnoreCase) ||
+            return String.Equals(Name, name, StringComparison.OrdinalIgnoreCase) || String.Equals(DnsName, name, StringComparison.OrdinalIgnoreCase) ||
                    Addresses.Any(a => String.Equals(a.Split('/')[0], name, StringComparison.OrdinalIgnoreCase));
         }
 

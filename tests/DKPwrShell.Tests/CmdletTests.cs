@@ -60,16 +60,14 @@ namespace DKPwrShell.Tests
         }
 
         [Fact]
-        public void RemoveJobEmptiesTheJobAndKeepsIt()
+        public void RemoveJobSavesTheJobEmptiedSoTheEngineDropsIt()
         {
             Pwsh.UseSample();
             Collection<PSObject> output;
             Pwsh.Run("Remove-DataKeeperJob " + DataJob + " NODE1", out output);
 
-            Job job = Pwsh.Service().retrieveJob("NODE1", DataJob);
-            Assert.Equal("Data", job.Name);
-            Assert.Empty(job.Volumes);
             Assert.Empty(((Job)output.Single().BaseObject).Volumes);
+            Assert.Throws<FileNotFoundException>(() => Pwsh.Service().retrieveJob("NODE1", DataJob));
         }
 
         [Fact]
@@ -107,7 +105,7 @@ namespace DKPwrShell.Tests
 
             Assert.Equal(MirrorRole.Target, ((VolumeInfo)output.Single().BaseObject).MirrorRole);
             // On a target the line names the source first.
-            Assert.Equal("E: 2 192.0.2.11 node2 1", ps.Streams.Verbose.Single().Message);
+            Assert.Equal("E: 2 192.0.2.11 NODE2 1", ps.Streams.Verbose.Single().Message);
         }
 
         [Fact]

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Linq;
 using System.Collections.ObjectModel;
-using DorneVik.Interop;
 using System.Runtime.CompilerServices;
 using System.Windows;
 using DorneVik.Model.DataReplication;

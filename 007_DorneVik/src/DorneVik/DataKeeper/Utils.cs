@@ -4,15 +4,12 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Windows.Forms;
-using DorneVik.DataKeeper.Service;
 using System.IO;
 using System.Management;
 using System.Net.Http;
 using System.ServiceProcess;
 using System.Security.Principal;
 using Microsoft.Scripting;
-using DorneVik.DataKeeper.Jobs;
-using DorneVik.DataKeeper.RemoteVCMPDataSource;
 using log4net;
 
 namespace DorneVik.DataKeeper

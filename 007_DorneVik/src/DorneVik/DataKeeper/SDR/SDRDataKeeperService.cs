@@ -314,9 +314,9 @@ namespace DorneVik.DataKeeper.SDR
                 // and their target is locked at the end.
                 if (!connectionPair.IsSharedDisk)
                 {
-                    MirrorType syncType = MirrorType.Synchronous;
+                    MirrorType syncType = MirrorType.Sync;
                     if (connectionPair.IsAsynchronous)
-                        syncType = MirrorType.Asynchronous;
+                        syncType = MirrorType.Async;
                     try
                     {
                         service.createMirror(connectionPair.FirstVolume.Server.Address,
@@ -324,7 +324,7 @@ namespace DorneVik.DataKeeper.SDR
                                              connectionPair.SecondConnection.IPAddress.ToString(),
                                              connectionPair.FirstVolume.Path,
                                              connectionPair.SecondVolume.Path, syncType,
-                                             MirrorCreateOptions.NONE);
+                                             MirrorCreateOptions.Default);
                     }
                     catch (Exception e)
                     {

@@ -10,9 +10,7 @@ using log4net;
 
 using DorneVik.DAO;
 using DorneVik.DAO.Impl.DataReplication;
-using DorneVik.DAO.Impl.DataReplication.Exceptions;
 using DorneVik.Model.DataReplication;
-using DorneVik.Tools;
 using DorneVik.DataKeeper.Tools;
 
 
@@ -834,13 +832,13 @@ namespace DorneVik.DataKeeper.SDR {
 				useState = internalTargetState;
 				
 			switch (useState) {
-			case DorneVik.Model.DataReplication.MirrorState.Active:
+			case DorneVik.Model.DataReplication.MirrorState.Mirror:
 				externalState = MirrorState.Active;
 				break;
 			case DorneVik.Model.DataReplication.MirrorState.Paused:
 				externalState = MirrorState.Paused;
 				break;
-			case DorneVik.Model.DataReplication.MirrorState.Resyncing:
+			case DorneVik.Model.DataReplication.MirrorState.Resync:
 				externalState = MirrorState.Resyncing;
 				break;
 			case DorneVik.Model.DataReplication.MirrorState.ResyncPending:

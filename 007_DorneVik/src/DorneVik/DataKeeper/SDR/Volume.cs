@@ -4,7 +4,6 @@ namespace DorneVik.DataKeeper.SDR
     using System.Collections.ObjectModel;
     using System.Linq;
     using System.ComponentModel;
-    using DorneVik.Core.Server;
     using log4net;
     using DorneVik.DataKeeper;
     using StatusParser;
@@ -29,7 +28,7 @@ namespace DorneVik.DataKeeper.SDR
         private string fileSystem = "<unknown>";
         private DateTime lastModified = DateTime.MinValue;
         private MirrorContainerStatus status = MirrorContainerStatus.MissingMirror;
-        private MirrorRole mirrorRole = MirrorRole.Unprotected;
+        private MirrorRole mirrorRole = MirrorRole.None;
         /// <summary>
         /// Mirror list that UpdateStatus rolls up into Status. It is handed out by reference
         /// through Mirrors, so callers can change it directly and no notification comes from this

@@ -157,17 +157,17 @@ namespace DorneVik.DataKeeper.Simulated
         public bool IsLifeKeeperVolume
         {
             // Each flag is tested by masking Attributes. Any non-zero result converts to true.
-            get { return Convert.ToBoolean(this.attributes & (uint)IoCtl.VolumeAttributes.LifeKeeperProtected); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.LIFEKEEPER); }
         }
 
         public bool IsWSFCVolume
         {
-            get { return Convert.ToBoolean(this.attributes & (uint)IoCtl.VolumeAttributes.WSFCProtected); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.WSFC); }
         }
 
         public bool IsSharedVolume
         {
-            get { return Convert.ToBoolean(this.attributes & (uint)IoCtl.VolumeAttributes.SharedVolume); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.SHARED); }
         }
 
         public uint Attributes

@@ -271,6 +271,8 @@ namespace DorneVik.DAO.Impl.DataReplication
 		public void updateJob(string serverName, Job job)
 		{
 			wrappedService.updateJob(serverName, job);
+			// A job read back from the cache after this would undo the update when written again.
+			invalidate();
 		}
 
 		public void prepSrcForSwitchover(string srcServerName, string volume)
