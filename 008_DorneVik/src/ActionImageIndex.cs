@@ -30,6 +30,7 @@ namespace DorneVik
     /// </summary>
     public enum ActionImageIndex
     {
+        None = -1,
         App, Jobs, Job, Reports, Report, Good, Warning, Bad,
         Add, Delete, Rename, Mirror, Pause, Break, Resync, Reverse,
         Lock, Unlock, Reassign, Properties, DataAddRemove

@@ -7,7 +7,7 @@ using System.Windows.Controls;
 using System.Windows.Data;
 using System.Windows.Media;
 using log4net;
-using DataKeeperAPI = global::DorneVik.DataKeeper.DataKeeper;
+using DataKeeperAPI = global::DorneVik.DataKeeper.DataKeeperService;
 
 namespace DorneVik.Dialogs {
 	/// <summary>
@@ -50,7 +50,7 @@ namespace DorneVik.Dialogs {
 			var list = job.Mirrors.ToList();
 			var zeroNet = new NetworkConnection("0.0.0.0");
 			foreach (var mirror in job.Mirrors) {
-				if (mirror.State != MirrorState.Idle) {
+				if (mirror.State != MirrorState.Active) {
 					list.Remove(mirror);
 				}
 

@@ -9,7 +9,7 @@ using System.Windows.Controls;
 using System.Windows.Data;
 using log4net;
 using DorneVik.DataKeeper;
-using DataKeeperAPI = DorneVik.DataKeeper.DataKeeper;
+using DataKeeperAPI = DorneVik.DataKeeper.DataKeeperService;
 
 namespace DorneVik.Dialogs
 {

@@ -7,6 +7,7 @@ using System.Collections.Specialized;
 using DorneVik.Controls;
 using DorneVik.Dialogs;
 using DorneVik.Dialogs.NewMirror;
+using DorneVik.FormViews;
 using DorneVik.DataKeeper;
 using DorneVik.Views;
 using DorneVik.Views.Reports;
@@ -328,10 +329,10 @@ namespace DorneVik.ScopeNodes
                 switch (job.Status)
                 {
                     case MirrorContainerStatus.Mirroring:
-                        // Image 5 is used for Mirroring, 7 for Error and 6 for every other status.
+                        // Image 5 is used for Mirroring, 7 for Broken and 6 for every other status.
                         imageIndex = 5;
                         break;
-                    case MirrorContainerStatus.Error:
+                    case MirrorContainerStatus.Broken:
                         imageIndex = 7;
                         break;
                     default:

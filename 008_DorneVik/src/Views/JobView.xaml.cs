@@ -10,11 +10,10 @@ using Microsoft.ManagementConsole;
 using log4net;
 using DorneVik.DataKeeper;
 using DorneVik.Dialogs;
-using DorneVik.DataKeeperView;
+using DorneVik.Views;
 using System.ComponentModel;
 using DorneVik.Dialogs.SharedVolumes;
 using DorneVik.Shared;
-using DorneVik.Convert;
 using DorneVik.Model.DataReplication;
 
 namespace DorneVik.Views

@@ -9,7 +9,7 @@ using log4net;
 using DorneVik.DataKeeper;
 using System.Windows.Data;
 using DorneVik.Model.DataReplication;
-using DorneVik.Model.Management;
+using DorneVik.Model;
 using DorneVik.Dialogs;
 using DorneVik.Shared;
 

@@ -113,9 +113,9 @@ namespace DorneVik.Dialogs.NewMirror
                 {
                     IServer selectedServer = e.AddedItems[0] as IServer;
                     // Source candidates are volumes with role Source or None that are not
-                    // NotReady, ordered by name.
+                    // SharedWithNoMirror, ordered by name.
                     var source_volumes = selectedServer.Volumes.Where(volume => (volume.MirrorRole == MirrorRole.Source || volume.MirrorRole == MirrorRole.None)
-                                                    && volume.Status != MirrorContainerStatus.NotReady)
+                                                    && volume.Status != MirrorContainerStatus.SharedWithNoMirror)
                                                         .OrderBy(volume => volume.Name);
                     volumes.ItemsSource = source_volumes;
                     foreach (Volume volume in volumes.ItemsSource)

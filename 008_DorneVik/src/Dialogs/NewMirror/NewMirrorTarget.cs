@@ -238,7 +238,7 @@ namespace DorneVik.Dialogs.NewMirror
 				{
 					// Reference comparison against SelectedItem, so only the exact source volume
 					// instance is excluded.
-					if (volume.MirrorRole == MirrorRole.Unassigned && (object)volume != this.wizard.pageSource.volumes.SelectedItem)
+					if (volume.MirrorRole == MirrorRole.None && (object)volume != this.wizard.pageSource.volumes.SelectedItem)
 					{
 						e.Accepted = true;
 						return;
@@ -357,7 +357,7 @@ namespace DorneVik.Dialogs.NewMirror
 				// Deferred query. It is evaluated again each time ItemsSource is enumerated,
 				// including by the loop below.
 				volumes.ItemsSource = from volume in selectedServer.Volumes
-									  where (volume.MirrorRole == MirrorRole.Unassigned && (object)volume != this.wizard.pageSource.volumes.SelectedItem && !sharedSourceVolumes.Contains(volume))
+									  where (volume.MirrorRole == MirrorRole.None && (object)volume != this.wizard.pageSource.volumes.SelectedItem && !sharedSourceVolumes.Contains(volume))
 									  orderby volume.Name
 									  select volume;
 			}

@@ -1,0 +1,144 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.ComponentModel;
+using System.Linq;
+using System.Net;
+using DorneVik.DataKeeper;
+using DorneVik.Dialogs;
+using Xunit;
+using Volume = DorneVik.DataKeeper.SDR.Volume;
+
+namespace DorneVik.Tests
+{
+    public class SnapInRulesTests
+    {
+        [Fact]
+        public void SubnetKeepsThePrefixBitsOfEitherFamily()
+        {
+            // A /28 ends inside the last byte: 192.0.2.75 lies in 192.0.2.64/28.
+            Assert.Equal(IPAddress.Parse("192.0.2.64"), Utilities.GetSubnet(new NetworkConnection("192.0.2.75", "28")));
+            Assert.Equal(IPAddress.Parse("2001:db8::"), Utilities.GetSubnet(new NetworkConnection("2001:db8::11", "64")));
+        }
+
+        [Fact]
+        public void NewMirrorOffersOnlyFreeVolumesOnTheSameDiskWithAnAddressOnTheSubnet()
+        {
+            var world = new World();
+            List<SharedVolumeSystem> shared = SharedVolumeSystem.GetAllSharedVolumes(world, world.Source, world.SourceConnection, false);
+
+            SharedVolumeSystem only = Assert.Single(shared);
+            Assert.Equal("NODE2", only.Volume.Server.Name);
+            Assert.False(only.IsSelected);
+            Assert.Equal("192.0.2.12", only.SelectedConnection.IPAddress.ToString());
+            Assert.Empty(SharedVolumeSystem.GetAllSharedVolumes(world, null, world.SourceConnection, false));
+        }
+
+        [Fact]
+        public void ManagingSharedVolumesAlsoListsThoseAlreadySharedWithTheVolumeChecked()
+        {
+            var world = new World();
+            List<SharedVolumeSystem> shared = SharedVolumeSystem.GetAllSharedVolumes(world, world.Source, world.SourceConnection, true);
+
+            Assert.Equal(new[] { "NODE2 False", "NODE3 True" }, shared.Select(s => s.Volume.Server.Name + " " + s.IsSelected));
+            Assert.Null(shared[1].SelectedConnection);
+        }
+
+        /// <summary>
+        /// NODE1 E, NODE2 E, NODE3 E and NODE4 E lie on one shared disk; NODE3 E is already shared
+        /// with NODE1 E in a job and NODE4 E is a mirror's target. NODE2 F is another disk. NODE2
+        /// has an address on NODE1's subnet (second in its list), NODE3 has none.
+        /// </summary>
+        class World : DataKeeperService
+        {
+            readonly ObservableCollection<IServer> servers = new ObservableCollection<IServer>();
+            readonly ObservableCollection<IJob> jobs = new ObservableCollection<IJob>();
+            public readonly Volume Source;
+            public readonly NetworkConnection SourceConnection = new NetworkConnection("192.0.2.11", "24");
+
+            public World()
+            {
+                Source = Add("NODE1", "E", "disk1", SourceConnection);
+                Add("NODE2", "E", "disk1", new NetworkConnection("198.51.100.12", "24"), new NetworkConnection("192.0.2.12", "24"));
+                Add("NODE2", "F", "disk2");
+                Volume partner = Add("NODE3", "E", "disk1", new NetworkConnection("198.51.100.13", "24"));
+                Add("NODE4", "E", "disk1", new NetworkConnection("192.0.2.14", "24")).MirrorRole = MirrorRole.Target;
+                var job = new Job();
+                job.SharedRelationships.Add(new ConnectionPair(Source, SourceConnection, partner, null, false, true));
+                jobs.Add(job);
+            }
+
+            Volume Add(string server, string path, string signature, params NetworkConnection[] connections)
+            {
+                Server s = servers.OfType<Server>().FirstOrDefault(x => x.Name == server);
+                if (s == null)
+                {
+                    servers.Add(s = new Server { Name = server, NetworkConnections = connections.ToList() });
+                }
+                var v = new Volume(null, path, path, 0) { Server = s, Signature = signature };
+                s.Volumes.Add(v);
+                return v;
+            }
+
+            public override ObservableCollection<IServer> Servers => servers;
+            public override ObservableCollection<IJob> Jobs => jobs;
+            public override bool IsStarted => true;
+            public override ObservableCollection<IMirror> SplitBrainedMirrors => throw new NotImplementedException();
+            public override ObservableCollection<ConfigError> ConfigErrors => throw new NotImplementedException();
+            public override void ConnectToServer(string serverName) => throw new NotImplementedException();
+            public override void DisconnectFromServer(List<IServer> servers) => throw new NotImplementedException();
+            public override IJob CreateJob(string name, string description) => throw new NotImplementedException();
+            public override IMirror CreateMirror(IJob job, ConnectionPair connectionPair, List<ConnectionPair> potentialPairs) => throw new NotImplementedException();
+            public override List<ConnectionPair> GetAllRequiredRelationships(ConnectionPair primary, List<ConnectionPair> sharedSources, List<ConnectionPair> sharedTargets) => throw new NotImplementedException();
+            public override void Start() { }
+            public override void Stop() { }
+            public override void SwitchoverVolume(string targetServer, string targetVolume, bool fastAndUnsafe) => throw new NotImplementedException();
+            public override void MoveMirror(IMirror mirror, IJob newJob) => throw new NotImplementedException();
+            public override void ResolveSplitBrain(IVolume toBeSource, IVolume toBeTarget, NetworkConnection targetNetworkConnection) => throw new NotImplementedException();
+            public override void dumpInternalState() { }
+            public override void AddSharedVolume(IJob job, ConnectionPair primary, List<ConnectionPair> potentialPairs) => throw new NotImplementedException();
+            public override void RemoveSharedVolume(IJob job, IVolume activeSource, IVolume volumeToRemove) => throw new NotImplementedException();
+            public override bool AutoRegisterClusterVolumeCheck(IMirror mirror) => throw new NotImplementedException();
+            public override bool AutoRegisterClusterVolume(IMirror mirror) => throw new NotImplementedException();
+        }
+
+        /// <summary>
+        /// A connected server as the shared-volume rules read it: name, addresses and volumes.
+        /// </summary>
+        class Server : IServer
+        {
+            public event PropertyChangedEventHandler PropertyChanged { add { } remove { } }
+            public string Name { get; set; }
+            public string Address => Name;
+            public List<NetworkConnection> NetworkConnections { get; set; }
+            public ObservableCollection<IVolume> Volumes { get; } = new ObservableCollection<IVolume>();
+            public ServiceInformation ServiceInformation => null;
+            public MirrorContainerStatus Status => MirrorContainerStatus.MissingMirror;
+            public bool IsAlive => true;
+            public void TakeSnapshot(List<IVolume> volumes) => throw new NotImplementedException();
+            public void DropSnapshot(List<IVolume> volumes) => throw new NotImplementedException();
+        }
+
+        /// <summary>
+        /// A job as the shared-volume rules read it: its shared relationships.
+        /// </summary>
+        class Job : IJob
+        {
+            public event PropertyChangedEventHandler PropertyChanged { add { } remove { } }
+            public ObservableCollection<ConnectionPair> SharedRelationships { get; } = new ObservableCollection<ConnectionPair>();
+            public ObservableCollection<IMirror> Mirrors { get; } = new ObservableCollection<IMirror>();
+            public List<ConnectionPair> PotentialMirrors { get; } = new List<ConnectionPair>();
+            public string Name { get; set; }
+            public string Description { get; set; }
+            public MirrorContainerStatus Status => MirrorContainerStatus.MissingMirror;
+            public void Break() => throw new NotImplementedException();
+            public void Continue() => throw new NotImplementedException();
+            public void Pause() => throw new NotImplementedException();
+            public void Resynchronize() => throw new NotImplementedException();
+            public void Lock() => throw new NotImplementedException();
+            public void Unlock() => throw new NotImplementedException();
+            public bool CanAssignMirror(IMirror mirror) => throw new NotImplementedException();
+            public void AssignMirror(IMirror mirror) => throw new NotImplementedException();
+        }
+    }
+}
