@@ -225,10 +225,7 @@ namespace SDRClient
 
         public uint getCompressionRatio(Char driveLetter, String targetSystem, ref UInt32 ratio)
         {
-            uint found = 0;
-            uint result = OnMirrors(driveLetter, targetSystem, (state, v, t) => found = t.Compression, false);
-            ratio = result == 0 ? found : ratio;
-            return result;
+            return ReadMirror(driveLetter, targetSystem, t => t.Compression, ref ratio);
         }
 
         public uint setCompressionRatio(Char driveLetter, String targetSystem, UInt32 ratio)
@@ -238,10 +235,7 @@ namespace SDRClient
 
         public uint getBandwidthLimit(Char driveLetter, String targetSystem, ref UInt32 limit)
         {
-            uint found = 0;
-            uint result = OnMirrors(driveLetter, targetSystem, (state, v, t) => found = t.Bandwidth, false);
-            limit = result == 0 ? found : limit;
-            return result;
+            return ReadMirror(driveLetter, targetSystem, t => t.Bandwidth, ref limit);
         }
 
         public uint setBandwidthLimit(Char driveLetter, String targetSystem, UInt32 limit)
@@ -462,6 +456,15 @@ namespace SDRClient
                 mirrors.ForEach(t => work(state, v, t));
                 return 0u;
             });
+        }
+
+        /// <summary>A setting of the mirror, left as it was when the call fails.</summary>
+        private uint ReadMirror(char letter, string targetSystem, Func<TargetState, uint> read, ref uint value)
+        {
+            uint found = 0;
+            uint result = OnMirrors(letter, targetSystem, (state, v, t) => found = read(t), false);
+            value = result == 0 ? found : value;
+            return result;
         }
 
         private uint OnBothEnds(char letter, string targetSystem, Action<TargetState> set)
