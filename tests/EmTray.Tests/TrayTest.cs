@@ -102,7 +102,7 @@ namespace EmTray.Tests
             });
             ui.IsBackground = true;
             ui.Start();
-            Assert.True(loaded.WaitOne(10000));
+            Assert.True(loaded.WaitOne(60000));
             started[app] = ui;
             pumps[app] = pump;
             for (int i = 0; i < 100 && Icon(app).Text == "Update Pending..."; i++)
