@@ -4,9 +4,13 @@ using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Linq;
 using System.Net;
+using System.Runtime.Serialization;
 using DorneVik.DataKeeper;
 using DorneVik.Dialogs;
+using DorneVik.ScopeNodes;
+using Microsoft.ManagementConsole;
 using Xunit;
+using MmcAction = Microsoft.ManagementConsole.Action;
 using Volume = DorneVik.DataKeeper.SDR.Volume;
 
 namespace DorneVik.Tests
@@ -42,6 +46,23 @@ namespace DorneVik.Tests
 
             Assert.Equal(new[] { "NODE2 False", "NODE3 True" }, shared.Select(s => s.Volume.Server.Name + " " + s.IsSelected));
             Assert.Null(shared[1].SelectedConnection);
+        }
+
+        [Fact]
+        public void AJobsPaneOffersItsActionsByStatusAndPauseCallsTheJobsPause()
+        {
+            // The node's constructor also builds its WPF view, which Mono lacks: the job is handed in as it sets it.
+            var job = new Job { Status = MirrorContainerStatus.Mirroring };
+            var node = (JobScopeNode)FormatterServices.GetUninitializedObject(typeof(JobScopeNode));
+            typeof(JobScopeNode).GetField("job", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).SetValue(node, job);
+            var actions = new ActionsPaneItemCollection();
+            node.UpdateActions(actions, true);
+
+            Assert.Equal(new[] { "Pause Mirrors True", "Continue Mirrors False", "Break Mirrors True", "Resync Mirrors False", "Delete Job True", "Rename Job True",
+                                 "Switchover Mirrors True", "Create a Mirror True", "Create Job True", "Connect to Server True", "Disconnect from Server True" },
+                         actions.Cast<MmcAction>().Select(a => a.DisplayName + " " + a.Enabled));
+            ((System.Action)actions.Cast<MmcAction>().First().Tag)();
+            Assert.Equal(1, job.Paused);
         }
 
         /// <summary>
@@ -120,7 +141,8 @@ namespace DorneVik.Tests
         }
 
         /// <summary>
-        /// A job as the shared-volume rules read it: its shared relationships.
+        /// A job as the shared-volume rules read it (its shared relationships) and as the job pane
+        /// reads it (its status), counting the pauses asked of it.
         /// </summary>
         class Job : IJob
         {
@@ -130,10 +152,11 @@ namespace DorneVik.Tests
             public List<ConnectionPair> PotentialMirrors { get; } = new List<ConnectionPair>();
             public string Name { get; set; }
             public string Description { get; set; }
-            public MirrorContainerStatus Status => MirrorContainerStatus.MissingMirror;
+            public MirrorContainerStatus Status { get; set; } = MirrorContainerStatus.MissingMirror;
+            public int Paused;
             public void Break() => throw new NotImplementedException();
             public void Continue() => throw new NotImplementedException();
-            public void Pause() => throw new NotImplementedException();
+            public void Pause() => Paused++;
             public void Resynchronize() => throw new NotImplementedException();
             public void Lock() => throw new NotImplementedException();
             public void Unlock() => throw new NotImplementedException();

@@ -49,6 +49,15 @@ namespace EmTray.Tests
         }
 
         [Fact]
+        public void T1_UnreadableLocalServerShowsTheErrorCutToATooltip()
+        {
+            Engine(Healthy.Replace("Local='true'", "Local='true' Reachable='false'"));
+            SysTrayApp app = Start();
+            Shows(app, "was unable to detect any mirrors on your cluster, please check ", "ICON_DK_ERROR");
+            Assert.Equal(63, Icon(app).Text.Length);
+        }
+
+        [Fact]
         public void T2_LocalErrorsAreShownOrNoneIsSaid()
         {
             Engine(WithConfigError(Healthy));

@@ -298,7 +298,7 @@ namespace EmTray
             {
                 log.Error(ex);
                 _trayIcon.Icon = ICON_DK_ERROR;
-                _trayIcon.Text = Properties.Resources.STATE_COUNT_ERROR;
+                _trayIcon.Text = EmTrayUtilities.truncate(Properties.Resources.STATE_COUNT_ERROR, 63);
                 return;
             }
 
@@ -355,7 +355,7 @@ namespace EmTray
             {
                 log.Error(ex);
                 _trayIcon.Icon = ICON_DK_ERROR;
-                _trayIcon.Text = Properties.Resources.STATE_COUNT_ERROR;
+                _trayIcon.Text = EmTrayUtilities.truncate(Properties.Resources.STATE_COUNT_ERROR, 63);
             }
             finally
             {

@@ -30,7 +30,17 @@ namespace ScriptDialogExample
             {
                 service = DataKeeperService.Instance;
                 foreach (string server in args)
-                    service.ConnectToServer(server);
+                {
+                    // As the snap-in's Connect to Server dialog: a server that fails is reported and the others go on.
+                    try
+                    {
+                        service.ConnectToServer(server);
+                    }
+                    catch (Exception e)
+                    {
+                        MessageBox.Show(e.Message, server, MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    }
+                }
                 started.Set();
                 Dispatcher.Run();
             }) { Name = "Dispatcher", IsBackground = true };
