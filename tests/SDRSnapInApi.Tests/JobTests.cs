@@ -166,7 +166,7 @@ namespace DorneVik.DataKeeper.Tests
 
             svc.AddSharedVolume(job, primary, new List<ConnectionPair> { toTarget });
             Assert.Equal(new[] { "A", "A", "D" }, Live.Engine(s => s.Jobs.Single(j => j.Id == "j-shared").Endpoints.Select(e => e.SyncType).ToList()));
-            Live.Eventually(() => job.SharedRelationships.Count == 1);
+            Live.Eventually(() => job.SharedRelationships.Count == 1 && shared.MirrorRole == MirrorRole.Target);
 
             Assert.Throws<InvalidOperationException>(() => svc.RemoveSharedVolume(job, shared, mirror.Source));
             svc.RemoveSharedVolume(job, mirror.Source, shared);
