@@ -48,6 +48,8 @@ Public Class Sandbox
         psi.EnvironmentVariables("systemroot") = Root
         psi.EnvironmentVariables("LKROOT") = Path.Combine(Root, "lk")
         psi.EnvironmentVariables("LANG") = Lang
+        ' Mono keeps the file dialog's last folder under HOME; a deleted one there stops the dialog.
+        psi.EnvironmentVariables("HOME") = Root
         Using p As Process = Process.Start(psi)
             Dim output As Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync()
             If Not p.WaitForExit(90000) Then p.Kill()
