@@ -71,8 +71,8 @@ namespace DorneVik.DataKeeper.Tests
             JobState stored = Live.Engine(s => s.Jobs.Single(j => j.Name == "New"));
             Assert.Equal("made by A2", stored.Description);
             Assert.Equal("P", stored.Endpoints.Single().RightVolumePath);
-            Live.Eventually(() => job.Mirrors.Count == 1 && job.Mirrors[0].State == MirrorState.Resyncing);
-            Assert.Same(job, live.Job("New"));
+            // By name: an update pass that began before the commit drops the object and the next makes it anew.
+            Live.Eventually(() => live.Job("New") != null && live.Job("New").Mirrors.Count == 1 && live.Job("New").Mirrors[0].State == MirrorState.Resyncing);
         }
 
         [Fact]
