@@ -90,7 +90,7 @@ namespace DKPwrShell
 
         private void WriteErrorMessage(ApplicationException e, string volume, int role, string system, int mirrorState)
         {
-            WriteWarning(Volume + ": " + role.ToString() + " " + system + " " + mirrorState.ToString());
+            WriteWarning(Volume + ": " + role.ToString() + " " + system + " " + mirrorState.ToString() + ": " + e.Message);
         }
 
         private void WriteMessage(string volume, int role, string system, string target, int mirrorState)

@@ -115,7 +115,7 @@ namespace DKPwrShell.Tests
             Collection<PSObject> output;
             PowerShell ps = Pwsh.Run("Get-DataKeeperVolumeInfo NOWHERE E; Get-DataKeeperVolumeInfo NODE2 E", out output);
 
-            Assert.Equal(new[] { "Failed to open a connection to NOWHERE (error_code = 53)", "E: 0 NODE2 0" },
+            Assert.Equal(new[] { "Failed to open a connection to NOWHERE (error_code = 53)", "E: 0 NODE2 0: Failed to open a connection to NODE2 (error_code = 1722)" },
                          ps.Streams.Warning.Select(w => w.Message));
             Assert.Empty(ps.Streams.Error);
             Assert.Empty(output);
