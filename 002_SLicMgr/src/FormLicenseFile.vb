@@ -81,6 +81,7 @@ Public Class FormLicenseFile
         Dim pen1 As New Pen(Color.Black, 1)
         'Draw line to screen.
         e.Graphics.DrawLine(pen1, New Point(20, 128), New Point(662, 128))
+        pen1.Dispose()
 
     End Sub
 End Class

@@ -53,6 +53,7 @@ Public Class FormLicenseText
         ' The divider at y 126 sits between the header's bottom (13 + 108 = 121) and the entry box
         ' at 147.
         e.Graphics.DrawLine(myPen, New Point(32, 126), New Point(610, 126))
+        myPen.Dispose()
 
     End Sub
 

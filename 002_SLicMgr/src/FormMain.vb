@@ -311,6 +311,7 @@ Public Class FormMain
         Dim point2 As New Point(662, Me.Height - 395)
 
         e.Graphics.DrawLine(blackpen, point1, point2)
+        blackpen.Dispose()
 
     End Sub
 
