@@ -4,6 +4,8 @@ using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Linq;
 using System.Net;
+using System.Reflection;
+using System.Reflection.Emit;
 using System.Runtime.Serialization;
 using DorneVik.DataKeeper;
 using DorneVik.Dialogs;
@@ -17,6 +19,30 @@ namespace DorneVik.Tests
 {
     public class SnapInRulesTests
     {
+        /// <summary>
+        /// The report's converters implement WPF's IValueConverter, which Mono lacks: an interface
+        /// of that name and shape, made here, lets them load.
+        /// </summary>
+        static SnapInRulesTests()
+        {
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                if (!e.Name.StartsWith("PresentationFramework,"))
+                {
+                    return null;
+                }
+                var assembly = AssemblyBuilder.DefineDynamicAssembly(new AssemblyName(e.Name), AssemblyBuilderAccess.Run);
+                TypeBuilder converter = assembly.DefineDynamicModule("PresentationFramework").DefineType("System.Windows.Data.IValueConverter", TypeAttributes.Public | TypeAttributes.Interface | TypeAttributes.Abstract);
+                foreach (string name in new[] { "Convert", "ConvertBack" })
+                {
+                    converter.DefineMethod(name, MethodAttributes.Public | MethodAttributes.Abstract | MethodAttributes.Virtual | MethodAttributes.HideBySig | MethodAttributes.NewSlot,
+                                           typeof(object), new[] { typeof(object), typeof(Type), typeof(object), typeof(System.Globalization.CultureInfo) });
+                }
+                converter.CreateType();
+                return assembly;
+            };
+        }
+
         [Fact]
         public void SubnetKeepsThePrefixBitsOfEitherFamily()
         {
@@ -63,6 +89,29 @@ namespace DorneVik.Tests
                          actions.Cast<MmcAction>().Select(a => a.DisplayName + " " + a.Enabled));
             ((System.Action)actions.Cast<MmcAction>().First().Tag)();
             Assert.Equal(1, job.Paused);
+        }
+
+        [Fact]
+        public void TheJobReportKeepsEachMirrorRowsSharedPartnersAndAddresses()
+        {
+            // NODE1 E shares its disk with NODE3 E, NODE2 E with NODE4 E; the job mirrors NODE1 E to NODE2 E and NODE3 E to NODE4 E.
+            var job = new Job();
+            Volume[] v = new[] { "NODE1", "NODE2", "NODE3", "NODE4" }.Select(n => new Volume(null, "E", "E", 0) { Server = new Server { Name = n } }).ToArray();
+            NetworkConnection[] nc = new[] { "192.0.2.1", "192.0.2.2", "192.0.2.3", "192.0.2.4" }.Select(ip => new NetworkConnection(ip, "24")).ToArray();
+            job.SharedRelationships.Add(new ConnectionPair(v[0], nc[0], v[2], nc[2], false, true));
+            job.SharedRelationships.Add(new ConnectionPair(v[1], nc[1], v[3], nc[3], false, true));
+            job.PotentialMirrors.Add(new ConnectionPair(v[2], nc[2], v[1], nc[1], false));
+            job.PotentialMirrors.Add(new ConnectionPair(v[0], nc[0], v[3], nc[3], false));
+            var first = new DataKeeper.SDR.Mirror(null, job, v[0], nc[0], v[1], nc[1]);
+            var second = new DataKeeper.SDR.Mirror(null, job, v[2], nc[2], v[3], nc[3]);
+
+            // As the report binds them: one instance of each converter for every row, and each row keeps what it was given.
+            var targetShared = new Shared.TargetSharedRelationsMirrorConverter();
+            var sourceIPs = new Shared.SourceIPSharedRelationsMirrorConverter();
+            var targetIPs = new Shared.TargetIPSharedRelationsMirrorConverter();
+            var rows = new[] { first, second }.Select(m => new[] { targetShared.Convert(m, typeof(object), null, null), sourceIPs.Convert(m, typeof(object), null, null), targetIPs.Convert(m, typeof(object), null, null) }).ToList();
+
+            Assert.Equal(new[] { "NODE4 / E|192.0.2.3|192.0.2.4", "NODE2 / E|192.0.2.1|192.0.2.2" }, rows.Select(r => string.Join("|", r.Cast<List<string>>().Select(l => string.Join(",", l)))));
         }
 
         /// <summary>

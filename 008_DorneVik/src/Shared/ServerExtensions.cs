@@ -22,15 +22,15 @@ namespace DorneVik.Shared
         /// </summary>
         private readonly static log4net.ILog log = log4net.LogManager.GetLogger(typeof(TargetSharedRelationsMirrorConverter));
         /// <summary>
-        /// One list serves every Convert call on this converter instance, so it is cleared at the
-        /// start of each call.
+        /// One instance serves every row of the report, so each Convert call starts a new list: a
+        /// row keeps the list it was given.
         /// </summary>
         List<string> targetSharedHosts = new List<string>();
         CommonUtils cu = new CommonUtils();
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
             // Without this, partners from earlier bound mirrors would pile up in the result.
-            targetSharedHosts.Clear();
+            targetSharedHosts = new List<string>();
             try
             {
                 // If value is not an IMirror, m is null and the next line throws; the catch logs
@@ -97,12 +97,12 @@ namespace DorneVik.Shared
     {
         private readonly static log4net.ILog log = log4net.LogManager.GetLogger(typeof(SourceIPSharedRelationsMirrorConverter));
         /// <summary>
-        /// Shared across calls and cleared at the start of each, as in the target converter.
+        /// A new list on each call, as in the target converter.
         /// </summary>
         List<string> sourceSharedIP = new List<string>();
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
-            sourceSharedIP.Clear();
+            sourceSharedIP = new List<string>();
             try
             {
                 IMirror m = value as IMirror;
@@ -201,7 +201,7 @@ namespace DorneVik.Shared
         List<string> targetSharedIP = new List<string>();
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
-            targetSharedIP.Clear();
+            targetSharedIP = new List<string>();
             try
             {
                 IMirror m = value as IMirror;
