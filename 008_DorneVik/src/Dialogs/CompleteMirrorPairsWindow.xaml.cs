@@ -37,7 +37,7 @@ namespace DorneVik.Dialogs
 
         /// <summary>
         /// Expects secondary to hold at least one pair; ElementAt(0) throws on an empty list, and
-        /// the catch below only logs the error, so the window opens unpopulated.
+        /// the catch below logs the error and throws it on, so the window is not shown.
         /// </summary>
         private CompleteMirrorPairsWindow (DataKeeperService svc, List<ConnectionPair> secondary, ObservableCollection<ConnectionPair> sharedRelations, NetworkConnection ncTarget)
         {
@@ -224,6 +224,7 @@ namespace DorneVik.Dialogs
             catch (Exception ex)
             {
                 log.Warn ("Failed to initialize CompleteMirrorPairsWindow", ex);
+                throw;
             }
         }
         #endregion *******************************************************************
@@ -352,11 +353,14 @@ namespace DorneVik.Dialogs
                 var isAsync = ((ComboBoxItem)isAsyncCtrl.SelectedItem).Tag.ToString() == "true";
                 foreach (ConnectionPair cp in secondary)
                 {
+                    // Rows pair the volumes by position, so the pair's target volume may stand in
+                    // another row than its source volume.
+                    sharedHost targetHost = listSharedHosts.Find (h => h.target != null && h.target.Name == cp.SecondVolume.Name && h.target.ServerName == cp.SecondVolume.Server.Name);
                     foreach (sharedHost host in listSharedHosts)
                     {
-                        if (host.source != null && host.target != null)
+                        if (host.source != null && targetHost != null)
                         {
-                            if (host.source.Name == cp.FirstVolume.Name && host.source.ServerName == cp.FirstVolume.Server.Name && host.target.Name == cp.SecondVolume.Name && host.target.ServerName == cp.SecondVolume.Server.Name)
+                            if (host.source.Name == cp.FirstVolume.Name && host.source.ServerName == cp.FirstVolume.Server.Name)
                             {
                                 // The connection used is the first entry of the filtered list,
                                 // which the selected connection is moved to, not the combobox's
@@ -364,7 +368,7 @@ namespace DorneVik.Dialogs
                                 var nc = host.source.Networks[0].ToString().Split('/');
                                 NetworkConnection source = new NetworkConnection(nc[0].Trim(), nc[1].Trim());
                                 cp.FirstConnection = source;
-                                nc = host.target.Networks[0].ToString ().Split ('/');
+                                nc = targetHost.target.Networks[0].ToString ().Split ('/');
                                 NetworkConnection target = new NetworkConnection (nc[0].Trim (), nc[1].Trim ());
                                 cp.SecondConnection = target;
                                 cp.IsAsynchronous = isAsync;

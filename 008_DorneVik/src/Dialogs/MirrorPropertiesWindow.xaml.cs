@@ -55,9 +55,9 @@ namespace DorneVik.Dialogs
         {
           stringSharedSources.Add(commonUtils.formattedStringNoSpaces(sharedRelation.FirstVolume.Server.Name, sharedRelation.FirstVolume.Path));
         }
-        if (sharedRelation.SecondVolume.Server.Name == mirror.Target.Server.Name && sharedRelation.SecondVolume.Path == mirror.Target.Path && !stringSharedTargets.Contains(commonUtils.formattedString(sharedRelation.FirstVolume.Server.Name, sharedRelation.FirstVolume.Path)))
+        if (sharedRelation.SecondVolume.Server.Name == mirror.Target.Server.Name && sharedRelation.SecondVolume.Path == mirror.Target.Path && !stringSharedTargets.Contains(commonUtils.formattedStringNoSpaces(sharedRelation.FirstVolume.Server.Name, sharedRelation.FirstVolume.Path)))
         {
-          stringSharedTargets.Add(commonUtils.formattedString(sharedRelation.FirstVolume.Server.Name, sharedRelation.FirstVolume.Path));
+          stringSharedTargets.Add(commonUtils.formattedStringNoSpaces(sharedRelation.FirstVolume.Server.Name, sharedRelation.FirstVolume.Path));
         }
       }
 

@@ -82,9 +82,20 @@ namespace DorneVik.Dialogs.NewMirror
             AddServerWindow.ShowDialog(wizard.service);
             
             // Reload shared volumes:
-            NetworkConnection net = (wizard.pageSource.networkConnections.SelectedItem as NetworkConnection);
-            sharedVolumes.ItemsSource = SharedVolumeSystem.GetAllSharedVolumes(wizard.service,
+            NetworkConnection net = (wizard.pageTarget.networkConnections.SelectedItem as NetworkConnection);
+            List<SharedVolumeSystem> unbound = SharedVolumeSystem.GetAllSharedVolumes(wizard.service,
                 (wizard.pageTarget.volumes.SelectedItem as IVolume), net, false);
+            // As on entering the page, volumes checked on the shared source page are left out.
+            foreach (SharedVolumeSystem sv in wizard.pageSharedSource.sharedVolumes.Items)
+            {
+                var matching_item = unbound.Find(delegate(SharedVolumeSystem match)
+                    { return match.Volume.Signature == sv.Volume.Signature; });
+                if (sv.IsSelected && matching_item != null)
+                {
+                    unbound.Remove(matching_item);
+                }
+            }
+            sharedVolumes.ItemsSource = unbound;
         }
 
         private void OnNext(object sender, RoutedEventArgs e)

@@ -435,9 +435,9 @@ namespace DorneVik.Dialogs.SharedVolumes
         /// <summary>
         /// Waits for another system's replicated change to show up in the job's potential mirrors.
         /// It compares a text snapshot taken before the call with fresh snapshots. It polls once a
-        /// second for at most 60 passes, so about a minute. It returns false only when all 60
-        /// passes saw no change. For example, a change seen on the 5th poll leaves waitCount at 5
-        /// and returns true.
+        /// second for at most 60 passes, so about a minute. It returns false only when the last
+        /// snapshot still shows no change. For example, a change seen on the 5th poll leaves
+        /// waitCount at 5 and returns true.
         /// </summary>
         private static bool BlockingDelay(string potentialStringBefore, IMirror mirror)
         {
@@ -461,8 +461,8 @@ namespace DorneVik.Dialogs.SharedVolumes
                 waitCount++;
             }
 
-            // waitCount only reaches 60 when the loop ran out without seeing a change.
-            return waitCount != 60;
+            // A change seen on the 60th poll counts too.
+            return !potentialStringBefore.Equals(stringNow);
         }
     }
 }
