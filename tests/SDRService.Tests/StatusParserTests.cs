@@ -1,4 +1,7 @@
+using System.Collections.Generic;
 using System.Linq;
+using DorneVik.DAO.DataReplication;
+using DorneVik.DAO.Impl.DataReplication;
 using DorneVik.Model.DataReplication;
 using log4net;
 using StatusParser;
@@ -60,11 +63,41 @@ namespace DorneVik.Tests
         }
 
         [Fact]
+        public void HalfPairsHashAndMatchOnlyTheirOwnVolume()
+        {
+            List<Pair> halves = Parse(0x100, "None", "", "None", "", "D").errors[ErrorType.MissingMirror];
+
+            Assert.Equal(2, new HashSet<Pair>(halves).Count);
+            Assert.True(halves[0].LooselyContains(halves[0].Left));
+            Assert.False(halves[0].LooselyContains(halves[1].Left));
+        }
+
+        [Fact]
         public void SharedDiskWithARoleAndNoMirrorBetweenSharedVolumesIsFine()
         {
             MirrorStateData data = Parse(0x100, "Source", "", "Target", "", "D");
 
             Assert.All(data.errors.Values, list => Assert.Empty(list));
+        }
+
+        [Fact]
+        public void EachParserQueriesTheServiceItWasGiven()
+        {
+            Engine.UseSample();
+            ILog log = LogManager.GetLogger(typeof(StatusParserTests));
+            var parser = new StatusParser.StatusParser(Engine.Service(), log);
+            new StatusParser.StatusParser(new ClientLibrarySDRService(new NoEngine()), log);
+
+            Assert.Single(parser.parseJobsForStates("Localhost").mirroring_states[MirrorState.Mirror]);
+        }
+
+        /// <summary>Hands out no engine client, so every call through it fails.</summary>
+        private class NoEngine : EmServiceFactory
+        {
+            public SDRClient.EmService GetInstance()
+            {
+                return null;
+            }
         }
     }
 }

@@ -79,8 +79,8 @@ namespace StatusParser
         public override int GetHashCode()
         {
             // XOR is symmetric, so swapped sides hash the same, matching the order-insensitive
-            // Equals.
-            return ((this.Left.GetHashCode() ^ this.Right.GetHashCode()).ToString() + this.SyncType).GetHashCode();
+            // Equals. A half-pair's null Right hashes as 0.
+            return ((this.Left.GetHashCode() ^ (this.Right == null ? 0 : this.Right.GetHashCode())).ToString() + this.SyncType).GetHashCode();
         }
 
         public IEnumerator<Endpoint> GetEnumerator()
@@ -135,8 +135,8 @@ namespace StatusParser
         public bool LooselyContains(Endpoint _in)
         {
             // Left is dereferenced without a check, so this throws on a half-pair whose Left is
-            // null.
-            if (Left.isSameVolume(_in) || Right.isSameVolume(_in))
+            // null; a half-pair's null Right matches nothing.
+            if (Left.isSameVolume(_in) || (Right != null && Right.isSameVolume(_in)))
             {
                 return true;
             }

@@ -8,7 +8,7 @@ namespace StatusParser
 {
     public class StatusParser
     {
-        private static DorneVik.DAO.DataReplication.SDRService svc;
+        private DorneVik.DAO.DataReplication.SDRService svc;
         private log4net.ILog log;
 
         private class _EndpointCollections
@@ -76,7 +76,6 @@ namespace StatusParser
             }
             else
             {
-                // The service is static, so a new StatusParser swaps it for every instance.
                 svc = in_svc;
             }    
 

@@ -8,15 +8,14 @@ using System.Net;
 
 namespace StatusParser {
 	/// <summary>
-	/// Builds per-pair health reports for the jobs of one system. The service connection is held in
-	/// a static field, so constructing another instance replaces it for every existing instance.
+	/// Builds per-pair health reports for the jobs of one system.
 	/// </summary>
 	public class StatusParser {
 
 		/// <summary>
 		/// Connection to the SDRService that we're interacting with for job/service information
 		/// </summary>
-		private static SDRService svc;
+		private SDRService svc;
 		/// <summary>
 		/// Logger for the StatusParser to use
 		/// </summary>

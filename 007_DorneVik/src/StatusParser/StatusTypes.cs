@@ -218,7 +218,7 @@ namespace StatusParser {
         public override int GetHashCode() {
             // XOR'ing works better than addition assuming that the most significant bits
             // tend to be equal which is especially true for our IPv4 addresses.
-            return ((Left.GetHashCode() ^ Right.GetHashCode()).ToString() + SyncType).GetHashCode();
+            return ((Left.GetHashCode() ^ (Right == null ? 0 : Right.GetHashCode())).ToString() + SyncType).GetHashCode();
         }
         public System.Collections.Generic.IEnumerator<Endpoint> GetEnumerator() {
             yield return Left;
@@ -248,8 +248,9 @@ namespace StatusParser {
         }
 
         public bool LooselyContains(Endpoint _in) {
-            // Left and Right must not be null here, since isSameVolume is called on them.
-            if(Left.isSameVolume(_in) || Right.isSameVolume(_in)){
+            // Left must not be null here, since isSameVolume is called on it; a half-pair's null
+            // Right matches nothing.
+            if(Left.isSameVolume(_in) || (Right != null && Right.isSameVolume(_in))){
                 return true;
             }
             return false;
