@@ -192,12 +192,6 @@ namespace StatusParser
                     }
                 }
 
-                // Prefixes are stripped only after i has been compared, but later i values still
-                // compare against j entries that were already rewritten, so results can depend on
-                // list order.
-                data.mirrors[i].SourceMachine = _removeIPPrefix(data.mirrors[i].SourceMachine);
-                data.mirrors[i].TargetMachines[0].Machine = _removeIPPrefix(data.mirrors[i].TargetMachines[0].Machine);
-
                 if (false == matchFound)
                 {
                     Pair pair = new Pair();
@@ -207,6 +201,14 @@ namespace StatusParser
                     data.errors[ErrorType.DanglingSource].Add(pair);
                 }
 
+            }
+
+            // Prefixes are stripped only after every pair has been compared, so each comparison
+            // sees the names as they came.
+            for (int i = 0; i < data.mirrors.Count; i++)
+            {
+                data.mirrors[i].SourceMachine = _removeIPPrefix(data.mirrors[i].SourceMachine);
+                data.mirrors[i].TargetMachines[0].Machine = _removeIPPrefix(data.mirrors[i].TargetMachines[0].Machine);
             }
         }
 
@@ -261,8 +263,8 @@ namespace StatusParser
 
             //Verify pagefile is not on mm enabled volume
             log.DebugFormat("Verifying Pagefile is not on mm enabled volume.");
-            // The mirror check runs only when isPageFileEnabled returns false.
-            if (!parser.isPageFileEnabled())
+            // The mirror check runs only when isPageFileEnabled returns true.
+            if (parser.isPageFileEnabled())
             {
                 for (int i = 0; i < data.mirrors.Count; i++)
                 {
@@ -285,7 +287,7 @@ namespace StatusParser
             int firstOccurance = machine.IndexOf("-");
             if (firstOccurance > 0)
             {
-                return machine.Substring(firstOccurance);
+                return machine.Substring(firstOccurance + 1);
             }
             else
             {

@@ -62,15 +62,17 @@ namespace EmTray
             // would cancel.
             prompt.CancelButton = cancel;
 
-            // ShowDialog is a modal form
+            // ShowDialog is a modal form, which closing hides but does not dispose
             prompt.ShowDialog();
+            string input = textBox.Text;
+            prompt.Dispose();
 
             // Result
             if (prompt.DialogResult == DialogResult.OK)
             {
                 // Only the OK button, or Enter through AcceptButton, reaches this branch, so an
                 // empty box returns an empty string rather than null.
-                return textBox.Text;
+                return input;
             }
             else
             {

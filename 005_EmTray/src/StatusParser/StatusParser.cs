@@ -408,8 +408,8 @@ namespace StatusParser
                         {
                             log.WarnFormat("Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list.");
                             _states.errors[ErrorType.MissingMirror].Add(_pair);
-                            continue;
                         }
+                        continue;
                     }
 
                     // An active source is dangling unless the other side is an active target. A
@@ -509,8 +509,8 @@ namespace StatusParser
                                 {
                                     log.WarnFormat("Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list.");
                                     _states.errors[ErrorType.MissingMirror].Add(_pair);
-                                    continue;
                                 }
+                                continue;
                             }
 
                             bool hasATarget = (_rhs.MirrorRole == DorneVik.Model.DataReplication.MirrorRole.TARGET &&
@@ -594,8 +594,8 @@ namespace StatusParser
                                 {
                                     log.WarnFormat("Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list.");
                                     _states.errors[ErrorType.MissingMirror].Add(_pair);
-                                    continue;
                                 }
+                                continue;
                             }
                             
                             bool hasASource = (_lhs.MirrorRole == DorneVik.Model.DataReplication.MirrorRole.SOURCE &&

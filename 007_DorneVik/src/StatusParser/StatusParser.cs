@@ -409,8 +409,8 @@ namespace StatusParser {
 						if( !_states.errors[ErrorType.MissingMirror].Contains( pair ) ) {
 							log.WarnFormat( "Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list." );
 							_states.errors[ErrorType.MissingMirror].Add( pair );
-							continue;
 						}
+						continue;
 					}
 
 					// CHECK FOR DANGLING SOURCE
@@ -515,8 +515,8 @@ namespace StatusParser {
 								if( !_states.errors[ErrorType.MissingMirror].Contains( source_pair ) ) {
 									log.WarnFormat( "Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list." );
 									_states.errors[ErrorType.MissingMirror].Add( source_pair );
-									continue;
 								}
+								continue;
 							}
 
 							// The following conditions indicates a Dangling source
@@ -593,8 +593,8 @@ namespace StatusParser {
 								if( !_states.errors[ErrorType.MissingMirror].Contains( target_pair ) ) {
 									log.WarnFormat( "Pair contains an empty Endpoint. Job may be malformed. Adding to down errors[ErrorType.MissingMirror] list." );
 									_states.errors[ErrorType.MissingMirror].Add( target_pair );
-									continue;
 								}
+								continue;
 							}
 
 							// The following conditions indicates a Dangling target
