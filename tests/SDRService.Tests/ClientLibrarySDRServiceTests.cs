@@ -152,7 +152,7 @@ namespace DorneVik.Tests
             Assert.True(svc.autoRegisterClusterVolume("NODE1", "NODE2", "E"));
             Assert.Equal(0x80u, Volume("NODE2", "E").Attributes);
             Assert.False(svc.autoRegisterClusterVolumeCheck("NODE1", "NODE2", "E"));
-            Assert.False(svc.autoRegisterClusterVolumeCheck("NOWHERE", "NODE2", "E"));
+            Assert.Throws<ServiceNotFoundException>(() => svc.autoRegisterClusterVolumeCheck("NOWHERE", "NODE2", "E"));
         }
 
         [Fact]
@@ -183,6 +183,23 @@ namespace DorneVik.Tests
             Assert.Equal(0u, caching.getCompressionRatio("NODE1", "E", "192.0.2.12"));
             caching.setCompressionRatio("NODE1", "E", "192.0.2.12", 7);
             Assert.Equal(7u, caching.getCompressionRatio("NODE1", "E", "192.0.2.12"));
+            Assert.False(caching.getDontFlushAsyncQueue("NODE1", "E"));
+            caching.setDontFlushAsyncQueue("NODE1", "E", true);
+            Assert.True(caching.getDontFlushAsyncQueue("NODE1", "E"));
+        }
+
+        [Fact]
+        public void UnjobbedTargetIsKeptUnlessItsSourceWasCombinedWithIt()
+        {
+            Engine.UseSample();
+            var extractor = new JobExtractor(Engine.Service());
+            var alive = new[] { "NODE1", "NODE2" };
+            var target = new EndpointPair { LeftServerName = "NODE2", LeftVolumePath = "F", LeftMirrorRole = MirrorRole.Target, RightAddress = "192.0.2.11", RightVolumePath = "F" };
+            var unjobbed = new Dictionary<string, List<EndpointPair>> { { "NODE1", new List<EndpointPair>() }, { "NODE2", new List<EndpointPair> { target } } };
+
+            Assert.Equal(new[] { "NODE2 F" }, extractor.combineUnJobbedVolumes(unjobbed, alive).Select(p => p.LeftServerName + " " + p.LeftVolumePath));
+            unjobbed["NODE1"].Add(new EndpointPair { LeftServerName = "NODE1", LeftVolumePath = "F", LeftMirrorRole = MirrorRole.Source, RightAddress = "192.0.2.12", RightVolumePath = "F" });
+            Assert.Equal(new[] { "NODE1 F NODE2" }, extractor.combineUnJobbedVolumes(unjobbed, alive).Select(p => p.LeftServerName + " " + p.LeftVolumePath + " " + p.RightServerName));
         }
     }
 }

@@ -20,14 +20,14 @@ namespace DorneVik.Util
         /// </summary>
         private static readonly Regex OFFENDING_IP_CHARS_PATTERN = new Regex("[^/\\.0-9a-fA-F:]");
         /// <summary>
-        /// These are prefix matches on the text. "^127\.0" matches only 127.0.x.x, not all of
-        /// 127/8, and "^224\." matches only 224.x.x.x, not the whole multicast range.
+        /// These are prefix matches on the text. "^224\." matches only 224.x.x.x, not the whole
+        /// multicast range.
         /// </summary>
-        private static readonly Regex[] BAD_REPLICATION_IPV4_PATTERNS = new Regex[] { new Regex("^127\\.0"), new Regex("^169\\.254"), new Regex("^224\\.") };
+        private static readonly Regex[] BAD_REPLICATION_IPV4_PATTERNS = new Regex[] { new Regex("^127\\."), new Regex("^169\\.254"), new Regex("^224\\.") };
         /// <summary>
-        /// These are case-sensitive, so "FE80::1" does not match here.
+        /// The link-local prefix is matched in either case, as hex digits may be written in either.
         /// </summary>
-        private static readonly Regex[] BAD_REPLICATION_IPV6_PATTERNS = new Regex[] { new Regex("^fe80"), new Regex("^::1") };
+        private static readonly Regex[] BAD_REPLICATION_IPV6_PATTERNS = new Regex[] { new Regex("^fe80", RegexOptions.IgnoreCase), new Regex("^::1") };
         /// <summary>
         /// Returns true if the address can be used for replication purpose. 
         /// </summary>

@@ -206,6 +206,7 @@ namespace DorneVik.DAO.Impl.DataReplication
 		public void setDontFlushAsyncQueue(string serverName, string volume, bool enabled)
 		{
 			wrappedService.setDontFlushAsyncQueue(serverName, volume, enabled);
+			invalidate();
 		}
 		
 		public List<string> getAllIPNetworks(string serverName)

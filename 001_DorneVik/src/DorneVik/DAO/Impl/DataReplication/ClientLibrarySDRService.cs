@@ -845,8 +845,8 @@ namespace DorneVik.DAO.Impl.DataReplication
         }
 
         /// <summary>
-        /// Unlike the other runners, this one does not throw on non-zero codes. It returns the
-        /// operation's raw code, and the code from openClient is overwritten before it is checked.
+        /// Unlike the other runners, this one does not throw on a non-zero code from the operation.
+        /// It returns the operation's raw code; a failed open throws as in the other runners.
         /// </summary>
         protected uint runBooleanVolumeOperation(string serverName, VolumeOperation operation)
         {
@@ -859,8 +859,15 @@ namespace DorneVik.DAO.Impl.DataReplication
             {
                 log.Debug("got it");
                 result = sdrClient.openClient(serverName);
-                result = operation(sdrClient);
-                sdrClient.closeClient();
+                throwIfNonZero(result, "Failed to open a connection to " + serverName);
+                try
+                {
+                    result = operation(sdrClient);
+                }
+                finally
+                {
+                    sdrClient.closeClient();
+                }
             }
 
             return result;

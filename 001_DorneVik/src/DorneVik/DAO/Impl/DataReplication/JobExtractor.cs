@@ -356,8 +356,8 @@ namespace DorneVik.DAO.Impl.DataReplication
 
             log.Debug("Combining all unjobbed volume information from endpoints");
 
-            // Pre-create a list for every server so the Add calls below never miss a key. The key
-            // set also marks which servers count as known in the third pass.
+            // Pre-create a list for every server so the Add calls below never miss a key. The third
+            // pass also reads the list of the server that a target's address maps to.
             foreach (string serverName in unJobbedEndpoints.Keys)
             {
                 unJobbedEndpointsCopy[serverName] = new List<EndpointPair>();
@@ -431,10 +431,9 @@ namespace DorneVik.DAO.Impl.DataReplication
                     if (pair.LeftMirrorRole == MirrorRole.Target && addressToServerMap.ContainsKey(pair.RightAddress))
                     {
                         String tmpString = addressToServerMap[pair.RightAddress];
-                        // Every server that has unjobbed entries is already a key in the copy, so
-                        // a target pair is added only when its address maps to a server outside
-                        // that set.
-                        if (!unJobbedEndpointsCopy.ContainsKey(tmpString))
+                        // A target pair is added unless the source pass above already combined
+                        // it into a pair of the mapped server.
+                        if (!unJobbedEndpointsCopy[tmpString].Any(p => p.RightServerName == serverName && p.LeftVolumePath == pair.LeftVolumePath))
                         {
                             unJobbedEndpointsCopy[serverName].Add(pair);
 

@@ -31,6 +31,7 @@ namespace DorneVik.DAO.Impl.DataReplication
 		{
 			this.serviceInfo = serviceInfo;
 			this.volumeInfo = volumeInfo;
+			volumeList = new List<VolumeInfo> { volumeInfo };
 
             jobs = new List<Job>();
 		}
