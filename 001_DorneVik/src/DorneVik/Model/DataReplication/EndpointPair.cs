@@ -367,9 +367,8 @@ namespace DorneVik.Model.DataReplication
 
         /// <summary>
         /// Equality uses only the two servers, addresses, volume paths and the sync type; roles,
-        /// states, sizes, signatures, timestamps, remote and snapshot fields never affect it. Any
-        /// of the seven compared strings being null on either side throws NullReferenceException
-        /// from ToLower.
+        /// states, sizes, signatures, timestamps, remote and snapshot fields never affect it. A null
+        /// string equals only null.
         /// </summary>
         public override bool Equals(object o)
         {
@@ -378,26 +377,26 @@ namespace DorneVik.Model.DataReplication
                 EndpointPair epOther = (EndpointPair)o;
 
                 // All comparisons should be insensitive to case
-                if ((leftServerName.ToLower() == epOther.leftServerName.ToLower()) &&
-                    (leftAddress.ToLower() == epOther.leftAddress.ToLower()) &&
-                    (leftVolumePath.ToLower() == epOther.leftVolumePath.ToLower()) &&
-                    (rightServerName.ToLower() == epOther.rightServerName.ToLower()) &&
-                    (rightAddress.ToLower() == epOther.rightAddress.ToLower()) &&
-                    (rightVolumePath.ToLower() == epOther.rightVolumePath.ToLower()) &&
-                    (syncType.ToLower() == epOther.syncType.ToLower()))
+                if ((leftServerName?.ToLower() == epOther.leftServerName?.ToLower()) &&
+                    (leftAddress?.ToLower() == epOther.leftAddress?.ToLower()) &&
+                    (leftVolumePath?.ToLower() == epOther.leftVolumePath?.ToLower()) &&
+                    (rightServerName?.ToLower() == epOther.rightServerName?.ToLower()) &&
+                    (rightAddress?.ToLower() == epOther.rightAddress?.ToLower()) &&
+                    (rightVolumePath?.ToLower() == epOther.rightVolumePath?.ToLower()) &&
+                    (syncType?.ToLower() == epOther.syncType?.ToLower()))
                 {
                     // Same orientation: left matches left and right matches right.
                     return true;
                 }
 
                 // Check reverse equality
-                if ((leftServerName.ToLower() == epOther.rightServerName.ToLower()) &&
-                    (leftAddress.ToLower() == epOther.rightAddress.ToLower()) &&
-                    (leftVolumePath.ToLower() == epOther.rightVolumePath.ToLower()) &&
-                    (rightServerName.ToLower() == epOther.leftServerName.ToLower()) &&
-                    (rightAddress.ToLower() == epOther.leftAddress.ToLower()) &&
-                    (rightVolumePath.ToLower() == epOther.leftVolumePath.ToLower()) &&
-                    (syncType.ToLower() == epOther.syncType.ToLower()))
+                if ((leftServerName?.ToLower() == epOther.rightServerName?.ToLower()) &&
+                    (leftAddress?.ToLower() == epOther.rightAddress?.ToLower()) &&
+                    (leftVolumePath?.ToLower() == epOther.rightVolumePath?.ToLower()) &&
+                    (rightServerName?.ToLower() == epOther.leftServerName?.ToLower()) &&
+                    (rightAddress?.ToLower() == epOther.leftAddress?.ToLower()) &&
+                    (rightVolumePath?.ToLower() == epOther.leftVolumePath?.ToLower()) &&
+                    (syncType?.ToLower() == epOther.syncType?.ToLower()))
                 {
                     // Swapped orientation: a pair described from the other end (left and right
                     // exchanged) with the same sync type is still equal, so A<=>B equals B<=>A.
@@ -423,16 +422,16 @@ namespace DorneVik.Model.DataReplication
             // Each end uses the same seed 59 and multiplier 29 so that identical end data gives an
             // identical end hash whichever side it sits on. The arithmetic is unchecked by default
             // in C#, so overflow wraps rather than throws.
-            leftEPHash = leftEPHash * 29 + leftServerName.ToLower().GetHashCode();
-            leftEPHash = leftEPHash * 29 + leftAddress.ToLower().GetHashCode();
-            leftEPHash = leftEPHash * 29 + leftVolumePath.ToLower().GetHashCode();
+            leftEPHash = leftEPHash * 29 + (leftServerName ?? "").ToLower().GetHashCode();
+            leftEPHash = leftEPHash * 29 + (leftAddress ?? "").ToLower().GetHashCode();
+            leftEPHash = leftEPHash * 29 + (leftVolumePath ?? "").ToLower().GetHashCode();
 
-            rightEPHash = rightEPHash * 29 + rightServerName.ToLower().GetHashCode();
-            rightEPHash = rightEPHash * 29 + rightAddress.ToLower().GetHashCode();
-            rightEPHash = rightEPHash * 29 + rightVolumePath.ToLower().GetHashCode();
+            rightEPHash = rightEPHash * 29 + (rightServerName ?? "").ToLower().GetHashCode();
+            rightEPHash = rightEPHash * 29 + (rightAddress ?? "").ToLower().GetHashCode();
+            rightEPHash = rightEPHash * 29 + (rightVolumePath ?? "").ToLower().GetHashCode();
             // syncType is hashed separately because it is compared directly, not swapped, in
             // Equals.
-            hash = hash * 41 + syncType.ToLower().GetHashCode();
+            hash = hash * 41 + (syncType ?? "").ToLower().GetHashCode();
 
             return hash + leftEPHash + rightEPHash;
         }
@@ -443,7 +442,7 @@ namespace DorneVik.Model.DataReplication
 
         /// <summary>
         /// Both operators forward to Equals, so they carry the same case-insensitive,
-        /// order-insensitive meaning and the same null-field exceptions.
+        /// order-insensitive meaning.
         /// </summary>
         public static bool operator ==(EndpointPair p1, EndpointPair p2)
         {

@@ -156,8 +156,8 @@ namespace DorneVik.Model.DataReplication
         }
 
         /// <summary>
-        /// Each text field is lowered to match the case-insensitive Equals. The volume fold depends
-        /// on order and throws when the list is empty.
+        /// Each text field is lowered to match the case-insensitive Equals. The distinct volumes are
+        /// folded in any order, as Equals compares them as sets; an empty list adds 0.
         /// </summary>
         public override int GetHashCode()
         {
@@ -166,8 +166,9 @@ namespace DorneVik.Model.DataReplication
                 name.ToLower().GetHashCode()) * 23 +
                 description.ToLower().GetHashCode()) * 23 +
                 volumes
+                .Distinct()
                 .Select(ep => ep.GetHashCode())
-                .Aggregate((a, b) => a * 41 + b);
+                .Aggregate(0, (a, b) => a ^ b);
 
         }
 

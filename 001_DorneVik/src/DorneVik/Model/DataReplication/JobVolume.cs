@@ -120,16 +120,16 @@ namespace DorneVik.Model.DataReplication
 
 
         /// <summary>
-        /// The Aggregate fold depends on list order, while Equals does not, so two volumes that are
-        /// equal but list their pairs in a different order can hash differently. Aggregate without
-        /// a seed throws InvalidOperationException on an empty list.
+        /// The distinct pairs are folded in any order, as Equals compares them as sets; an empty
+        /// list adds 0.
         /// </summary>
         public override int GetHashCode()
         {
             return unchecked(19 * 79) +
                 endpoints
+                .Distinct()
                 .Select(ep => ep.GetHashCode())
-                .Aggregate((a, b) => a * 97 + b);
+                .Aggregate(0, (a, b) => a ^ b);
         }
         #endregion
 

@@ -14,30 +14,30 @@ namespace DorneVik.Model.DataReplication
         }
 
         /// <summary>
-        /// The union uses the loose comparer, but the two Distinct calls use EndpointPair's own,
-        /// stricter equality. Pairs that differ only in address or sync type therefore stay
-        /// separate in Distinct but merge in the union, and the counts can differ.
+        /// The union and the two Distinct calls all use the loose comparer, so pairs that differ
+        /// only in address or sync type merge in each of them.
         /// </summary>
         public bool Equals(JobVolume p1, JobVolume p2)
         {
             IEnumerable<EndpointPair> endpointsUnion = 
                 p1.Endpoints.Union(p2.Endpoints, epc);
 
-            return (endpointsUnion.Count() == p1.Endpoints.Distinct().Count()) &&
-                    (endpointsUnion.Count() == p2.Endpoints.Distinct().Count()) &&
+            return (endpointsUnion.Count() == p1.Endpoints.Distinct(epc).Count()) &&
+                    (endpointsUnion.Count() == p2.Endpoints.Distinct(epc).Count()) &&
                     (p1.Endpoints.Count() == p2.Endpoints.Count());
         }
 
         /// <summary>
-        /// Hashes each pair with the loose comparer, but the fold depends on list order; it throws
-        /// on an empty Endpoints list.
+        /// Hashes each loosely distinct pair with the loose comparer and folds them in any order,
+        /// as Equals compares them as sets; an empty Endpoints list adds 0.
         /// </summary>
         public int GetHashCode(JobVolume jv)
         {
             return unchecked(19 * 79) +
                 jv.Endpoints
+                .Distinct(epc)
                 .Select(ep => epc.GetHashCode(ep))
-                .Aggregate((a, b) => a * 97 + b);
+                .Aggregate(0, (a, b) => a ^ b);
         }
     }
 }
