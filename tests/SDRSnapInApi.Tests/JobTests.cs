@@ -1,11 +1,15 @@
 using System;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using DorneVik.DAO.DataReplication.Exception;
 using DorneVik.DAO.Impl.DataReplication;
 using DorneVik.DataKeeper.SDR;
+using log4net;
+using log4net.Core;
+using log4net.Repository.Hierarchy;
 using SDRClient.Engine;
 using SDRSnapInApi.Properties;
 using SDRSnapInApi.Tools;
@@ -76,6 +80,20 @@ namespace DorneVik.DataKeeper.Tests
         }
 
         [Fact]
+        public void A2_MirrorInANewJobWhoseNameTheServerHoldsIsUndone()
+        {
+            IJob job = svc.CreateJob("Twin", "");
+            SDRClient.Engine.EngineState.Change(s => { s.Jobs.Add(new JobState { Id = "j-twin", Name = "Twin", Servers = { "NODE1" } }); return 0u; });
+            Live.Eventually(() => ((SDRDataKeeperService)svc).SDRService.retrieveJobs("NODE1").Any(j => j.Name == "Twin"));
+            ConnectionPair pair = new ConnectionPair(live.Volume("NODE1", "Q"), new NetworkConnection("192.0.2.11"),
+                live.Volume("NODE2", "Q"), new NetworkConnection("192.0.2.12"), true);
+
+            Assert.Throws<InvalidOperationException>(() => svc.CreateMirror(job, pair, new List<ConnectionPair>()));
+            Assert.Empty(Live.EngineVolume("NODE1", 'Q').Targets);
+            Assert.DoesNotContain(job, svc.Jobs);
+        }
+
+        [Fact]
         public void A3_MirrorAndJobActions()
         {
             IJob job = live.Job("Data");
@@ -132,6 +150,29 @@ namespace DorneVik.DataKeeper.Tests
         }
 
         [Fact]
+        public void A4_JobWithoutActiveMirrorsIsDeletedWhileDebugLogging()
+        {
+            IJob idle = live.Job("Idle");
+            Assert.Empty(idle.Mirrors);
+            Hierarchy logs = (Hierarchy)LogManager.GetRepository();
+            Logger serviceLog = (Logger)logs.GetLogger(typeof(SDRDataKeeperService).FullName);
+            logs.Root.Level = Level.Off;
+            serviceLog.Level = Level.Debug;
+            logs.Configured = true;
+            try
+            {
+                live.OnDispatcher(() => svc.Jobs.Remove(idle));
+            }
+            finally
+            {
+                logs.Configured = false;
+                serviceLog.Level = null;
+                logs.Root.Level = Level.Debug;
+            }
+            Assert.False(Live.Engine(s => s.Jobs.Any(j => j.Id == "j-idle")));
+        }
+
+        [Fact]
         public void A5_ReassignMirrorToAnotherJob()
         {
             IJob dest = live.Job("Dest");
@@ -172,6 +213,24 @@ namespace DorneVik.DataKeeper.Tests
             svc.RemoveSharedVolume(job, mirror.Source, shared);
             Assert.Equal(new[] { "NODE2" }, Live.Engine(s => s.Jobs.Single(j => j.Id == "j-shared").Endpoints.Select(e => e.RightServerName).ToList()));
             Live.Eventually(() => job.SharedRelationships.Count == 0);
+        }
+
+        /// <summary>A view's handler that throws in an update pass leaves the rest of the pass (here the other end) running.</summary>
+        [Fact]
+        public void UpdatePassGoesOnAfterAViewHandlerThrows()
+        {
+            INotifyPropertyChanged volume = live.Volume("NODE1", "R");
+            PropertyChangedEventHandler failing = (sender, e) => { throw new ApplicationException("view failed"); };
+            volume.PropertyChanged += failing;
+            try
+            {
+                SDRClient.Engine.EngineState.Change(s => { s.FindServer("NODE2").FindVolume('R').Attributes = 0x80; return 0u; });
+                Live.Eventually(() => live.Volume("NODE2", "R").IsWSFCVolume);
+            }
+            finally
+            {
+                volume.PropertyChanged -= failing;
+            }
         }
 
         [Fact]

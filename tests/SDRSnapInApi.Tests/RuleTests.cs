@@ -48,6 +48,33 @@ namespace DorneVik.DataKeeper.Tests
         }
 
         [Fact]
+        public void ResyncEtaComesOnlyFromFallingRemainingBytes()
+        {
+            Mirror mirror = new Mirror(null, null, null, null, null, null) { ResyncBytesRemaining = 1000 };
+            Assert.Equal(0f, mirror.ResyncEstimatedTimeRemaining);
+            mirror.ResyncBytesRemaining = 2000;
+            Assert.Equal(0f, mirror.ResyncEstimatedTimeRemaining);
+        }
+
+        [Fact]
+        public void SimulatedMirrorAndVolumesKeepTheirEndpoints()
+        {
+            Simulated.Server server = new Simulated.Server("S");
+            Simulated.Volume w = new Simulated.Volume("W") { Path = "W" }, x = new Simulated.Volume("X") { Path = "X" };
+            server.AddVolume(w);
+            server.AddVolume(x);
+            Assert.Equal("W", w.Path);
+            Assert.False(w.Matches(x));
+
+            NetworkConnection wConnection = new NetworkConnection("192.0.2.1"), xConnection = new NetworkConnection("192.0.2.2");
+            Simulated.Mirror mirror = new Simulated.Mirror(null, null, w, wConnection, x, xConnection);
+            mirror.Reverse();
+            Assert.Same(x, mirror.Source);
+            Assert.Same(xConnection, mirror.SourceNetworkConnection);
+            Assert.Same(wConnection, mirror.TargetNetworkConnection);
+        }
+
+        [Fact]
         public void SharedSourcesAndTargetsNeedEverySourceToEveryTarget()
         {
             Volume a = Vol("A"), b = Vol("B"), t = Vol("T"), u = Vol("U");

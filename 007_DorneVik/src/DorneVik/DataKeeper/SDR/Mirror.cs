@@ -513,9 +513,9 @@ namespace DorneVik.DataKeeper.SDR
                 float etaSeconds = 0.0f;
 
                 double secondsElapsed = (this.lastResyncUpdate - this.previousResyncUpdate).TotalSeconds; //NOPMD - rule prevents decimal division precision loss
-                // Subtraction is done in ulong before the conversion to double, so a rise in
-                // remaining bytes wraps to a huge positive delta instead of a negative one.
-                double bytesResyncedDelta = this.previousResyncBytesRemaining - this.resyncBytesRemaining; //NOPMD - rule prevents decimal division precision loss
+                // Subtraction is done in double, so a rise in remaining bytes (or the first
+                // report, after a previous 0) gives a negative delta and an ETA of 0.
+                double bytesResyncedDelta = (double)this.previousResyncBytesRemaining - this.resyncBytesRemaining; //NOPMD - rule prevents decimal division precision loss
                 if (bytesResyncedDelta > 0)
                 {
                     // Let E = et

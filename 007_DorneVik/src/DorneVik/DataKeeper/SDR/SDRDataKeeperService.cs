@@ -381,17 +381,17 @@ namespace DorneVik.DataKeeper.SDR
 
                 }
 
-                // Better make sure we're not duplicating the name if we're in the adding of a job
-                if (!((Job)job).IsCommitted
-                    && SDRService.retrieveJobs(connectionPair.FirstVolume.Server.Address).Where(j => j.Name.ToUpper() == job.Name.ToUpper()).Count() > 0)
-                    throw new InvalidOperationException("The job name '" + job.Name + "' already exists on server '" +
-                        connectionPair.FirstVolume.Server.Address + "' and cannot be duplicated.");
-
                 log.Debug("updating/creating the job with the new mirror endpoint info: " + sdrJob);
 
                 // this call handles, adding the job components or updating if already known
                 try
                 {
+                    // Better make sure we're not duplicating the name if we're in the adding of a job
+                    if (!((Job)job).IsCommitted
+                        && SDRService.retrieveJobs(connectionPair.FirstVolume.Server.Address).Where(j => j.Name.ToUpper() == job.Name.ToUpper()).Count() > 0)
+                        throw new InvalidOperationException("The job name '" + job.Name + "' already exists on server '" +
+                            connectionPair.FirstVolume.Server.Address + "' and cannot be duplicated.");
+
                     if (!((Job)job).IsCommitted)
                     {
                         // addJob is expected to fill in JobId on sdrJob. That id is copied to the
@@ -743,13 +743,14 @@ namespace DorneVik.DataKeeper.SDR
         internal void MoveMirror(IMirror mirror, IJob newJob, bool shouldWaitForUpdatePass)
         {
             List<DorneVik.Model.DataReplication.JobVolume> jvolToMove = new List<DorneVik.Model.DataReplication.JobVolume>();
+            DorneVik.Model.DataReplication.Job originalEonJob = null;
 
             // A mirror with no job skips the removal step. In that case jvolToMove stays empty and
             // the new job gets no volumes from this call.
             if (mirror.Job != null)
             {
                 // remove it from the old job first
-                DorneVik.Model.DataReplication.Job originalEonJob = service.retrieveJob(mirror.Source.Server.Address, ((Job)mirror.Job).JobId);
+                originalEonJob = service.retrieveJob(mirror.Source.Server.Address, ((Job)mirror.Job).JobId);
                 jvolToMove = RelationshipUtils.GetAllRelationshipsToRemove(originalEonJob.Volumes, mirror).ToList<DorneVik.Model.DataReplication.JobVolume>();
 
                 if (log.IsDebugEnabled)
@@ -765,7 +766,7 @@ namespace DorneVik.DataKeeper.SDR
                 if (log.IsDebugEnabled)
                     log.Debug("MM: Updating job with id (remove rels phase): " + originalEonJob.JobId);
                 // The relationships are taken out of the old job before they are added to the new
-                // one. If the add below fails, they are in neither job on the server.
+                // one. If the add below fails, they are put back into the old job.
                 service.updateJob(mirror.Source.Server.Address, originalEonJob);
                 log.Debug("MM: Job updated on the server");
             }
@@ -801,6 +802,25 @@ namespace DorneVik.DataKeeper.SDR
                 catch (Exception e)
                 {
                     log.Error("MM - Attempt to store the, as yet uncommitted, job failed: " + e, e);
+
+                    // The old job is written back with its relationships. A job left with none
+                    // was deleted on the server, so it is added again.
+                    if (originalEonJob != null)
+                    {
+                        try
+                        {
+                            originalEonJob.Volumes.AddRange(jvolToMove);
+                            if (originalEonJob.Volumes.Count > jvolToMove.Count)
+                                service.updateJob(mirror.Source.Server.Address, originalEonJob);
+                            else
+                                service.addJob(mirror.Source.Server.Address, originalEonJob);
+                            ((Job)mirror.Job).JobId = originalEonJob.JobId;
+                        }
+                        catch (Exception e2)
+                        {
+                            log.Error("MM - putting the endpoints back into the old job failed: " + e2, e2);
+                        }
+                    }
 
                     // remove it from the UI since it wasn't committed (because the AddJob op failed above)
                     try
@@ -971,7 +991,7 @@ namespace DorneVik.DataKeeper.SDR
                 if (job.Removable && (job.Mirrors.Count > 0 || job.IsCommitted))
                 {
                     if (log.IsDebugEnabled)
-                        log.Debug("Removing a job from " + job.Mirrors[0].Source.Server.Address + " with id: " + job.JobId);
+                        log.Debug("Removing a job from " + (job.Mirrors.Count > 0 ? job.Mirrors[0].Source.Server.Address : "its servers") + " with id: " + job.JobId);
 
                     if (job.Mirrors.Count < 1)
                     {
@@ -979,9 +999,12 @@ namespace DorneVik.DataKeeper.SDR
                             "delete the job by removing all the endpoints now.");
 
                         // A job with no active mirrors is deleted by writing it back with no
-                        // volumes. The server to write to is taken from the first endpoint's left
-                        // side.
-                        DorneVik.Model.DataReplication.Job eonJob = service.retrieveJob(job.PotentialMirrors[0].FirstVolume.Server.Name,
+                        // volumes. It is read from the first potential mirror's server, or with
+                        // none, from a live server that holds it; the server to write to is taken
+                        // from the first endpoint's left side.
+                        string holder = job.PotentialMirrors.Count > 0 ? job.PotentialMirrors[0].FirstVolume.Server.Name
+                            : servers.Where(s => s.IsAlive && service.retrieveJobs(s.Address).Any(j => j.JobId == job.JobId)).Select(s => s.Address).FirstOrDefault();
+                        DorneVik.Model.DataReplication.Job eonJob = holder == null ? null : service.retrieveJob(holder,
                                                                                    job.JobId);
                         if (eonJob != null && eonJob.Volumes.Count > 0)
                         {

@@ -928,19 +928,19 @@ namespace DorneVik.DataKeeper.SDR {
 					}
 
 					// has to do with event contention on this variable - make it self clearing
-					Monitor.Enter (serviceCollectionMonitor);
-					// IsAlive is set even when it was already true; the dispatcher call is made
-					// each time.
-					useUIThreadIfNeeded (delegate {
-						((Server)server).IsAlive = true;
-					});
-					Monitor.Exit (serviceCollectionMonitor);
+					lock (serviceCollectionMonitor) {
+						// IsAlive is set even when it was already true; the dispatcher call is made
+						// each time.
+						useUIThreadIfNeeded (delegate {
+							((Server)server).IsAlive = true;
+						});
+					}
 				} else {
-					Monitor.Enter (serviceCollectionMonitor);
-					useUIThreadIfNeeded (delegate {
-						((Server)server).IsAlive = false;
-					});
-					Monitor.Exit (serviceCollectionMonitor);
+					lock (serviceCollectionMonitor) {
+						useUIThreadIfNeeded (delegate {
+							((Server)server).IsAlive = false;
+						});
+					}
 					ThreadContext.Properties["EventID"] = SERVER_LOOKS_DEAD_EVENT_ID;
 					log.WarnFormat ("Server '{0}' (via {1}) looks dead! Setting it's flag and ignoring until we check again.", server.Name, server.Address);
 					ThreadContext.Properties.Remove("EventID");
@@ -1103,15 +1103,18 @@ namespace DorneVik.DataKeeper.SDR {
 
 			// Invoke is synchronous at Send priority, so the routine has finished on the UI thread
 			// before the monitor is retaken and the caller continues; switching to BeginInvoke
-			// would let later steps read collections the routine has not yet changed.
-			uiDispatcher.Invoke (DispatcherPriority.Send, routine);
-			
-			if (log.IsDebugEnabled)
-				log.Debug ("relocking the monitor");
-				
-			Monitor.Enter (serviceCollectionMonitor);
-			if (log.IsDebugEnabled)
-				log.Debug ("relocked the monitor");
+			// would let later steps read collections the routine has not yet changed. The monitor
+			// is retaken even when the routine throws, before the caller sees the exception.
+			try {
+				uiDispatcher.Invoke (DispatcherPriority.Send, routine);
+			} finally {
+				if (log.IsDebugEnabled)
+					log.Debug ("relocking the monitor");
+					
+				Monitor.Enter (serviceCollectionMonitor);
+				if (log.IsDebugEnabled)
+					log.Debug ("relocked the monitor");
+			}
 		}
 		
 		internal bool IPAddressEquals (IPAddress ipaddr1, string ipaddr2) {

@@ -239,11 +239,13 @@ namespace DorneVik.DataKeeper.Simulated
         /// </summary>
         public void Reverse()
         {
-            // Swaps only the volumes; the source and target network connections stay as they were,
-            // so the addresses no longer follow the volumes after a reverse.
+            // Swaps the volumes together with their network connections.
             IVolume temp = this.source;
             this.source = this.target;
             this.target = temp;
+            NetworkConnection tempConnection = this.srcNetworkConnection;
+            this.srcNetworkConnection = this.targetNetworkConnection;
+            this.targetNetworkConnection = tempConnection;
             this.OnPropertyChanged("Source");
             this.OnPropertyChanged("Target");
         }
@@ -264,9 +266,8 @@ namespace DorneVik.DataKeeper.Simulated
         /// </summary>
         public void Lock()
         {
-            // Unlike the IsLocked setter, this raises no PropertyChanged, so bound views do not
-            // see the change.
             this.isLocked = true;
+            this.OnPropertyChanged("IsLocked");
         }
 
 
@@ -275,8 +276,8 @@ namespace DorneVik.DataKeeper.Simulated
         /// </summary>
         public void Unlock()
         {
-            // Raises no PropertyChanged either, the same as Lock.
             this.isLocked = false;
+            this.OnPropertyChanged("IsLocked");
         }
 
 

@@ -222,6 +222,8 @@ namespace DorneVik.DataKeeper.Simulated
             set
             {
                 this.label = value;
+                this.OnPropertyChanged("Name");
+                this.OnPropertyChanged("Address");
             }
         }
 

@@ -80,9 +80,9 @@ namespace DorneVik.DataKeeper.Simulated
         /// </summary>
         public override IMirror CreateMirror(IJob job, ConnectionPair connectionPair, List<ConnectionPair> potentialPairs)
         {
-            // A volume that already reports the Target role is rejected before any state changes,
-            // so a failed call leaves both volumes untouched.
-            if (connectionPair.SecondVolume.MirrorRole == MirrorRole.Target)
+            // A volume that already takes part in a mirror, as target or source, is rejected before
+            // any state changes, so a failed call leaves both volumes untouched.
+            if (connectionPair.SecondVolume.MirrorRole != MirrorRole.None)
             {
                 throw new InvalidOperationException("The target volume may already be used as part of a mirror.");
             }
@@ -234,7 +234,7 @@ namespace DorneVik.DataKeeper.Simulated
             aPausedMirror.Unlock();
 			// A second mirror from "volume 1" is created and broken immediately, so one source
 			// carries mirrors in two different states.
-			this.CreateMirror(firstJob, new ConnectionPair(this.servers[0].Volumes[0], this.servers[1].NetworkConnections[0], this.servers[1].Volumes[2], this.servers[2].NetworkConnections[1], false), new List<ConnectionPair>()).Break();
+			this.CreateMirror(firstJob, new ConnectionPair(this.servers[0].Volumes[0], this.servers[0].NetworkConnections[0], this.servers[1].Volumes[2], this.servers[1].NetworkConnections[1], false), new List<ConnectionPair>()).Break();
 
             // Another first-job mirror, using the second network connection of server 3, which
             // that server must have for the index to be valid.

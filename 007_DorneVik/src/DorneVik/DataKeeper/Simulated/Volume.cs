@@ -117,7 +117,7 @@ namespace DorneVik.DataKeeper.Simulated
 
         public string Path
         {
-            get { return "N/A"; }
+            get { return this.path; }
             set
             {
                 this.path = value;
