@@ -83,7 +83,8 @@ namespace DorneVik.DataKeeper.Tests
         public void A2_MirrorInANewJobWhoseNameTheServerHoldsIsUndone()
         {
             IJob job = svc.CreateJob("Twin", "");
-            SDRClient.Engine.EngineState.Change(s => { s.Jobs.Add(new JobState { Id = "j-twin", Name = "Twin", Servers = { "NODE1" } }); return 0u; });
+            EndpointState endpoint = new EndpointState { LeftServerName = "NODE1", LeftAddress = "192.0.2.11", LeftVolumePath = "Q", RightServerName = "NODE2", RightAddress = "192.0.2.12", RightVolumePath = "Q", SyncType = "A" };
+            SDRClient.Engine.EngineState.Change(s => { s.Jobs.Add(new JobState { Id = "j-twin", Name = "Twin", Endpoints = { endpoint } }); return 0u; });
             Live.Eventually(() => ((SDRDataKeeperService)svc).SDRService.retrieveJobs("NODE1").Any(j => j.Name == "Twin"));
             ConnectionPair pair = new ConnectionPair(live.Volume("NODE1", "Q"), new NetworkConnection("192.0.2.11"),
                 live.Volume("NODE2", "Q"), new NetworkConnection("192.0.2.12"), true);
