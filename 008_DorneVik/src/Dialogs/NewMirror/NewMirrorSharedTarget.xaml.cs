@@ -81,21 +81,9 @@ namespace DorneVik.Dialogs.NewMirror
             // Reload so a server added in the dialog can contribute shared volumes.
             AddServerWindow.ShowDialog(wizard.service);
             
-            // Reload shared volumes:
-            NetworkConnection net = (wizard.pageTarget.networkConnections.SelectedItem as NetworkConnection);
-            List<SharedVolumeSystem> unbound = SharedVolumeSystem.GetAllSharedVolumes(wizard.service,
-                (wizard.pageTarget.volumes.SelectedItem as IVolume), net, false);
-            // As on entering the page, volumes checked on the shared source page are left out.
-            foreach (SharedVolumeSystem sv in wizard.pageSharedSource.sharedVolumes.Items)
-            {
-                var matching_item = unbound.Find(delegate(SharedVolumeSystem match)
-                    { return match.Volume.Signature == sv.Volume.Signature; });
-                if (sv.IsSelected && matching_item != null)
-                {
-                    unbound.Remove(matching_item);
-                }
-            }
-            sharedVolumes.ItemsSource = unbound;
+            // Reloading the page reads the target's shared volumes again, less those checked on
+            // the shared source page.
+            EnteringPage();
         }
 
         private void OnNext(object sender, RoutedEventArgs e)
