@@ -1,5 +1,5 @@
 // STAND-IN: the managed API of the Microsoft Management Console host (MMC 3.0), which loads the
-// DataKeeper snap-in (008). The console itself (its window, tree, result and actions panes) does
+// DataKeeper snap-in (DataKeeperSnapIn). The console itself (its window, tree, result and actions panes) does
 // not exist here, so nothing is ever shown: this holds only the types and members that the
 // snap-in calls, keeping what the snap-in hands them so that its code runs as written.
 using System;
