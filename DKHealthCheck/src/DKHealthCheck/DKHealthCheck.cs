@@ -45,10 +45,10 @@ namespace DKHealthCheck
         {
             // GetValue returns null when the key or value is absent, so the paging-file section is
             // skipped on such machines.
-            string[] registyData = (string[])Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\System\CurrentControlSet\Control\Session Manager\Memory Management", "PagingFiles", null);
+            string[] registryData = (string[])Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\System\CurrentControlSet\Control\Session Manager\Memory Management", "PagingFiles", null);
             // Only the first entry of the multi-string value is compared, and the compare is exact
             // and case-sensitive; this is the value that marks automatic paging-file management.
-            if (registyData !=null && registyData.Length > 0 && registyData[0].Equals("?:\\pagefile.sys") )
+            if (registryData !=null && registryData.Length > 0 && registryData[0].Equals("?:\\pagefile.sys") )
             {                
                 Console.WriteLine("############################");
                 Console.WriteLine("#####   Paging File    #####");
