@@ -646,7 +646,7 @@ namespace EmTray
                 return;
             }
 
-            bool symotom_resolved = false;
+            bool symptom_resolved = false;
             // Repeats until a value is accepted or the user cancels. Every failure shows the error
             // balloon first.
             do
@@ -688,14 +688,14 @@ namespace EmTray
                     {
                         _setRefreshRate(new_rate);
                     }
-                    symotom_resolved = true;
+                    symptom_resolved = true;
                 }
                 catch (Exception ex)
                 {
                     log.ErrorFormat("Error setting the refresh rate from user input: {0}", ex);
                     this._displayErrorBalloon(Properties.Resources.LAUNCH_SET_REFRESH_RATE_ERROR);
                 }
-            } while (!symotom_resolved);
+            } while (!symptom_resolved);
         }
 
         private void _launchShowLocalErrors(object sender, EventArgs e)
