@@ -36,10 +36,10 @@ namespace EmTray
             prompt.StartPosition = FormStartPosition.CenterScreen;
 
             // Label displaying the input text
-            Label Prompt = new Label() { Left = 25, Top = 20, Width = prompt.Width - 25, Text = text, TextAlign = ContentAlignment.MiddleCenter };
+            Label textLabel = new Label() { Left = 25, Top = 20, Width = prompt.Width - 25, Text = text, TextAlign = ContentAlignment.MiddleCenter };
 
             // Create text box etc..
-            TextBox textBox = new TextBox() { Left = 25, Top = (Prompt.Bottom + 10), Width = prompt.Width - 50 };
+            TextBox textBox = new TextBox() { Left = 25, Top = (textLabel.Bottom + 10), Width = prompt.Width - 50 };
             textBox.Text = pre_fill;
             // Cancel sits 125 pixels in from the 300-pixel form edge and OK 85 pixels left of it,
             // which gives a 10-pixel gap between two 75-wide buttons.
@@ -54,7 +54,7 @@ namespace EmTray
             prompt.Controls.Add(textBox);
             prompt.Controls.Add(cancel);
             prompt.Controls.Add(confirmation);
-            prompt.Controls.Add(Prompt);
+            prompt.Controls.Add(textLabel);
 
             // Override accept (enter) and cancel (esc) key handling
             prompt.AcceptButton = confirmation;
