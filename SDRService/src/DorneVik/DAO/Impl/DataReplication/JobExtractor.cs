@@ -276,7 +276,7 @@ namespace DorneVik.DAO.Impl.DataReplication
                                     pair.LeftVolumeSize = volumeInfo.Size;
                                     pair.LeftVolumeLabel = volumeInfo.Label;
                                     pair.LeftVolumeFilesystem = volumeInfo.Filesystem;
-                                    pair.LeftMirrorRole = (MirrorRole)volumeInfo.MirrorRole;
+                                    pair.LeftMirrorRole = volumeInfo.MirrorRole;
                                     pair.LeftVolumeLastModified = volumeInfo.LastModified;
                                     pair.LeftVolumeAttributes = volumeInfo.Attributes;
                                     pair.LeftVolumeSignature = volumeSignature;
@@ -295,13 +295,13 @@ namespace DorneVik.DAO.Impl.DataReplication
                                         pair.LeftVolumeSize = volumeInfo.Size;
                                         pair.LeftVolumeLabel = volumeInfo.Label;
                                         pair.LeftVolumeFilesystem = volumeInfo.Filesystem;
-                                        pair.LeftMirrorRole = (MirrorRole)volumeInfo.MirrorRole;
+                                        pair.LeftMirrorRole = volumeInfo.MirrorRole;
                                         pair.LeftVolumeLastModified = volumeInfo.LastModified;
                                         pair.LeftVolumeAttributes = volumeInfo.Attributes;
                                         pair.LeftVolumeSignature = volumeSignature;
                                         pair.LeftSnapshotLocation = snapshotLocation;
 
-                                        pair.LeftMirrorState = (MirrorState)targetInfo.MirrorState;
+                                        pair.LeftMirrorState = targetInfo.MirrorState;
                                         pair.RightVolumePath = targetInfo.TargetVolume;
                                         pair.RightAddress = targetInfo.TargetSystem;
 
@@ -403,7 +403,7 @@ namespace DorneVik.DAO.Impl.DataReplication
                                 {
                                     EndpointPair right = new EndpointPair(pair);
                                     right.LeftAddress = tmpPair.RightAddress;
-                                    right.RightMirrorRole = (MirrorRole)tmpPair.LeftMirrorRole;
+                                    right.RightMirrorRole = tmpPair.LeftMirrorRole;
                                     right.RightMirrorState = tmpPair.LeftMirrorState;
                                     right.RightServerName = tmpPair.LeftServerName;
                                     right.RightVolumeFilesystem = tmpPair.LeftVolumeFilesystem;
