@@ -368,9 +368,9 @@ namespace DorneVik.DAO.Impl.DataReplication
             {
                 foreach (EndpointPair pair in unJobbedEndpoints[serverName])
                 {
-                    // Comparing to 0 picks pairs whose role converts to zero. These are added
-                    // before any combined or target pairs.
-                    if (pair.LeftMirrorRole == 0)
+                    // None is the zero role. These pairs are added before any combined or
+                    // target pairs.
+                    if (pair.LeftMirrorRole == MirrorRole.None)
                     {
                         unJobbedEndpointsCopy[serverName].Add(pair);
                     }
