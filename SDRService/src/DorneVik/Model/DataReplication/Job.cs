@@ -94,9 +94,9 @@ namespace DorneVik.Model.DataReplication
             if (volumes != null)
             {
                 sb.Append("volumes = [");
-                foreach (JobVolume parainfo in volumes)
+                foreach (JobVolume volume in volumes)
                 {
-                    sb.Append(parainfo);
+                    sb.Append(volume);
                     sb.Append(", ");
                 }
                 sb.Append("]");

@@ -430,10 +430,10 @@ namespace DorneVik.DAO.Impl.DataReplication
                 {
                     if (pair.LeftMirrorRole == MirrorRole.Target && addressToServerMap.ContainsKey(pair.RightAddress))
                     {
-                        String tmpString = addressToServerMap[pair.RightAddress];
+                        String sourceServerName = addressToServerMap[pair.RightAddress];
                         // A target pair is added unless the source pass above already combined
                         // it into a pair of the mapped server.
-                        if (!unJobbedEndpointsCopy[tmpString].Any(p => p.RightServerName == serverName && p.LeftVolumePath == pair.LeftVolumePath))
+                        if (!unJobbedEndpointsCopy[sourceServerName].Any(p => p.RightServerName == serverName && p.LeftVolumePath == pair.LeftVolumePath))
                         {
                             unJobbedEndpointsCopy[serverName].Add(pair);
 
@@ -523,18 +523,18 @@ namespace DorneVik.DAO.Impl.DataReplication
         {
             try
             {
-                VolumeInfo p1Info = service.getVolumeInfo(pair.LeftServerName, pair.LeftVolumePath);
+                VolumeInfo volumeInfo = service.getVolumeInfo(pair.LeftServerName, pair.LeftVolumePath);
 
-                if (p1Info != null)
+                if (volumeInfo != null)
                 {
-                    augmentedPair.LeftVolumeLabel = p1Info.Label;
-                    augmentedPair.LeftVolumeSize = p1Info.Size;
-                    augmentedPair.LeftVolumeFilesystem = p1Info.Filesystem;
-                    augmentedPair.LeftMirrorRole = p1Info.MirrorRole;
-                    augmentedPair.LeftVolumeLastModified = p1Info.LastModified;
-                    augmentedPair.LeftVolumeAttributes = p1Info.Attributes;
+                    augmentedPair.LeftVolumeLabel = volumeInfo.Label;
+                    augmentedPair.LeftVolumeSize = volumeInfo.Size;
+                    augmentedPair.LeftVolumeFilesystem = volumeInfo.Filesystem;
+                    augmentedPair.LeftMirrorRole = volumeInfo.MirrorRole;
+                    augmentedPair.LeftVolumeLastModified = volumeInfo.LastModified;
+                    augmentedPair.LeftVolumeAttributes = volumeInfo.Attributes;
 
-                    foreach (TargetInfo targetInfo in p1Info.TargetList)
+                    foreach (TargetInfo targetInfo in volumeInfo.TargetList)
                     {
                         // Only the target matching the pair's right address and volume sets the
                         // state. If several match, the last one wins. If none match, the state
@@ -566,18 +566,18 @@ namespace DorneVik.DAO.Impl.DataReplication
         {
             try
             {
-                VolumeInfo p1Info = service.getVolumeInfo(pair.RightServerName, pair.RightVolumePath);
+                VolumeInfo volumeInfo = service.getVolumeInfo(pair.RightServerName, pair.RightVolumePath);
 
-                if (p1Info != null)
+                if (volumeInfo != null)
                 {
-                    augmentedPair.RightVolumeLabel = p1Info.Label;
-                    augmentedPair.RightVolumeSize = p1Info.Size;
-                    augmentedPair.RightVolumeFilesystem = p1Info.Filesystem;
-                    augmentedPair.RightMirrorRole = p1Info.MirrorRole;
-                    augmentedPair.RightVolumeLastModified = p1Info.LastModified;
-                    augmentedPair.RightVolumeAttributes = p1Info.Attributes;
+                    augmentedPair.RightVolumeLabel = volumeInfo.Label;
+                    augmentedPair.RightVolumeSize = volumeInfo.Size;
+                    augmentedPair.RightVolumeFilesystem = volumeInfo.Filesystem;
+                    augmentedPair.RightMirrorRole = volumeInfo.MirrorRole;
+                    augmentedPair.RightVolumeLastModified = volumeInfo.LastModified;
+                    augmentedPair.RightVolumeAttributes = volumeInfo.Attributes;
 
-                    foreach (TargetInfo targetInfo in p1Info.TargetList)
+                    foreach (TargetInfo targetInfo in volumeInfo.TargetList)
                     {
                         if (pair.LeftAddress == targetInfo.TargetSystem && pair.LeftVolumePath == targetInfo.TargetVolume)
                         {
