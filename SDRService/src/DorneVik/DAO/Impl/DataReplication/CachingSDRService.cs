@@ -162,7 +162,7 @@ namespace DorneVik.DAO.Impl.DataReplication
 			{
 				// perturb the cache timeout to avoid synchrocity (and non-smoothness)
 				return (uint) cacher.fetch("mirrorconfiguration", serverName + ".vol-" + volume + ".target-" + targetSystem + ".compression",
-					delegate { return wrappedService.getCompressionRatio(serverName, volume, targetSystem) as Object; });
+					delegate { return wrappedService.getCompressionRatio(serverName, volume, targetSystem); });
 			}
 		}
 		
@@ -179,7 +179,7 @@ namespace DorneVik.DAO.Impl.DataReplication
 			{
 				// perturb the cache timeout to avoid synchrocity (and non-smoothness)
 				return (uint) cacher.fetch("mirrorconfiguration", serverName + ".vol-" + volume + ".target-" + targetSystem + ".bwlimit",
-					delegate { return wrappedService.getBandwidthLimit(serverName, volume, targetSystem) as Object; });
+					delegate { return wrappedService.getBandwidthLimit(serverName, volume, targetSystem); });
 			}
 		}
 		
@@ -199,7 +199,7 @@ namespace DorneVik.DAO.Impl.DataReplication
 			{
 				// perturb the cache timeout to avoid synchrocity (and non-smoothness)
 				return (bool) cacher.fetch("mirrorconfiguration", serverName + ".vol-" + volume,
-					delegate { return wrappedService.getDontFlushAsyncQueue(serverName, volume) as Object; });
+					delegate { return wrappedService.getDontFlushAsyncQueue(serverName, volume); });
 			}
 		}
 		
