@@ -329,14 +329,14 @@ namespace DorneVik.ScopeNodes
                 switch (job.Status)
                 {
                     case MirrorContainerStatus.Mirroring:
-                        // Image 5 is used for Mirroring, 7 for Broken and 6 for every other status.
-                        imageIndex = 5;
+                        // Good is used for Mirroring, Bad for Broken and Warning for every other status.
+                        imageIndex = (int)ActionImageIndex.Good;
                         break;
                     case MirrorContainerStatus.Broken:
-                        imageIndex = 7;
+                        imageIndex = (int)ActionImageIndex.Bad;
                         break;
                     default:
-                        imageIndex = 6;
+                        imageIndex = (int)ActionImageIndex.Warning;
                         break;
                 }
 
@@ -368,8 +368,8 @@ namespace DorneVik.ScopeNodes
             ViewDescriptions.Add(CreateFVD<JobListView>());
             ViewDescriptions.DefaultIndex = 0;
 
-            ImageIndex = 1;
-            SelectedImageIndex = 1;
+            ImageIndex = (int)ActionImageIndex.Jobs;
+            SelectedImageIndex = (int)ActionImageIndex.Jobs;
 
             // Adds nodes for jobs already present; later additions come through
             // OnJobsCollectionChanged.
@@ -465,16 +465,16 @@ namespace DorneVik.ScopeNodes
             ViewDescriptions.Add(mlvd);
             ViewDescriptions.DefaultIndex = 0;
 
-            ImageIndex = 3;
-            SelectedImageIndex = 3;
+            ImageIndex = (int)ActionImageIndex.Reports;
+            SelectedImageIndex = (int)ActionImageIndex.Reports;
 
             // Report children are plain ScopeNodes, so each gets the common actions directly.
             jobReportNode = new ScopeNode();
             jobReportNode.DisplayName = Resources.ScopeReportJob;
             jobReportNode.ViewDescriptions.Add(CreateFVD<JobOverviewReport>());
             jobReportNode.ViewDescriptions.DefaultIndex = 0;
-            jobReportNode.ImageIndex = 4;
-            jobReportNode.SelectedImageIndex = 4;
+            jobReportNode.ImageIndex = (int)ActionImageIndex.Report;
+            jobReportNode.SelectedImageIndex = (int)ActionImageIndex.Report;
             AddCommonActions(jobReportNode.ActionsPaneItems);
             Children.Add(jobReportNode);
 
@@ -482,8 +482,8 @@ namespace DorneVik.ScopeNodes
             serverReportNode.DisplayName = Resources.ScopeReportServer;
             serverReportNode.ViewDescriptions.Add(CreateFVD<ServerOverviewReport>());
             serverReportNode.ViewDescriptions.DefaultIndex = 0;
-            serverReportNode.ImageIndex = 4;
-            serverReportNode.SelectedImageIndex = 4;
+            serverReportNode.ImageIndex = (int)ActionImageIndex.Report;
+            serverReportNode.SelectedImageIndex = (int)ActionImageIndex.Report;
             AddCommonActions(serverReportNode.ActionsPaneItems);
             Children.Add(serverReportNode);
 
@@ -513,8 +513,8 @@ namespace DorneVik.ScopeNodes
             : base(snapIn)
         {
             DisplayName = Resources.ApplicationName;
-            ImageIndex = 0;
-            SelectedImageIndex = 0;
+            ImageIndex = (int)ActionImageIndex.App;
+            SelectedImageIndex = (int)ActionImageIndex.App;
 
             ViewDescriptions.Add(CreateFVD<StartPage>());
             ViewDescriptions.DefaultIndex = 0;
