@@ -405,8 +405,8 @@ namespace DorneVik.ScopeNodes
             // snap-in thread before touching Children.
             if (SnapIn.InvokeRequired)
             {
-                NotifyCollectionChangedEventHandler propertyChangeDelegate = OnJobsCollectionChanged;
-                SnapIn.Invoke(propertyChangeDelegate, new object[] { sender, e });
+                NotifyCollectionChangedEventHandler collectionChangeDelegate = OnJobsCollectionChanged;
+                SnapIn.Invoke(collectionChangeDelegate, new object[] { sender, e });
                 return;
             }
 
