@@ -38,13 +38,13 @@ namespace DorneVik.Dialogs.SharedVolumes
 		public void EnteringPage()
 		{
 			NetworkConnection sourceConnection = mirror.SourceNetworkConnection;
-			foreach (NetworkConnection targetNetConnection in mirror.Source.Server.NetworkConnections)
+			foreach (NetworkConnection sourceNetConnection in mirror.Source.Server.NetworkConnections)
 			{
 				// IP addresses are compared as strings so that the server's own connection object
 				// is picked for the same address; if none matches, the mirror's connection is
 				// kept.
-				if (mirror.SourceNetworkConnection.IPAddress.ToString() == targetNetConnection.IPAddress.ToString())
-					sourceConnection = targetNetConnection;
+				if (mirror.SourceNetworkConnection.IPAddress.ToString() == sourceNetConnection.IPAddress.ToString())
+					sourceConnection = sourceNetConnection;
 			}
 
 
