@@ -61,24 +61,24 @@ namespace DorneVik.Dialogs
         var d = new ReassignJobWindow(svc, mirror);
         if (DataKeeperSnapIn.ShowModalWindow(d) == true)
         {
-          DataKeeper.IJob j;
+          DataKeeper.IJob job;
           // A new job is created here on the UI thread. Only the mirror assignment runs in the
           // background.
           if (d.isExisting.IsChecked == true)
-            j = (d.jobs.SelectedItem as DataKeeper.IJob);
+            job = (d.jobs.SelectedItem as DataKeeper.IJob);
           else
-            j = svc.CreateJob(d.name.Text, d.description.Text);
+            job = svc.CreateJob(d.name.Text, d.description.Text);
 
           // Exceptions thrown in DoWork arrive as e.Error in the completion handler. They never
           // reach the catch block below.
-          var job = new BackgroundWorker();
-          job.DoWork +=
+          var worker = new BackgroundWorker();
+          worker.DoWork +=
             (object s, DoWorkEventArgs e) =>
             {
-              j.AssignMirror(mirror);
+              job.AssignMirror(mirror);
             };
 
-          job.RunWorkerCompleted += 
+          worker.RunWorkerCompleted += 
             (object sender, RunWorkerCompletedEventArgs e) =>
             {
               // The progress window shown after RunWorkerAsync is closed only by this handler, on
@@ -89,7 +89,7 @@ namespace DorneVik.Dialogs
                 ProgressWindow.Dismiss(Properties.Resources.Progress_Error, true);
             };
 
-          job.RunWorkerAsync();
+          worker.RunWorkerAsync();
           ProgressWindow.DisplayProgress(
               Properties.Resources.Progress_Title,
               Properties.Resources.Progress_Description);

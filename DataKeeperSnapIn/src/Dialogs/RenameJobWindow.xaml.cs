@@ -51,8 +51,8 @@ namespace DorneVik.Dialogs
           var name = d.name.Text;
           var description = d.description.Text;
 
-          var j = new BackgroundWorker();
-          j.DoWork +=
+          var worker = new BackgroundWorker();
+          worker.DoWork +=
             (object s, DoWorkEventArgs e) =>
             {
               // Name is set before Description. If the Name setter throws, Description is left
@@ -61,7 +61,7 @@ namespace DorneVik.Dialogs
               job.Description = description;
             };
 
-          j.RunWorkerCompleted +=
+          worker.RunWorkerCompleted +=
             (object sender, RunWorkerCompletedEventArgs e) =>
             {
               if (e.Error == null)
@@ -75,7 +75,7 @@ namespace DorneVik.Dialogs
               }
             };
 
-          j.RunWorkerAsync();
+          worker.RunWorkerAsync();
           ProgressWindow.DisplayProgress(
               Properties.Resources.Progress_Title,
               Properties.Resources.Progress_Description);
