@@ -102,10 +102,8 @@ namespace DorneVik.Views
                 if (e.Action == System.Collections.Specialized.NotifyCollectionChangedAction.Remove)
                 {
                     // We have just removed a mirror therefore there isn't a mirror attached any more.
-                    IMirror removedMirror = null;
-                    foreach (IMirror m in e.OldItems)
+                    foreach (IMirror removedMirror in e.OldItems)
                     {
-                        removedMirror = m;
                         if ((this.SourceTab.DataContext as IServer).Name == removedMirror.Source.Server.Name)
                         {
                             this.SourceTab.ClearResources();
