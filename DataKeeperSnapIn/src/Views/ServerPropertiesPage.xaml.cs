@@ -156,11 +156,10 @@ namespace DorneVik.Views
                             }
                         }
                     }
-                    // ServiceInformation must be a ServiceInfo. Version and build are joined with
-                    // a dot.
-                    this.ServerDriverInfo.Text = ((ServiceInfo)this.server.ServiceInformation).DriverVersion + "." + ((ServiceInfo)this.server.ServiceInformation).DriverBuildNumber;
-                    this.ServerServiceInfo.Text = ((ServiceInfo)this.server.ServiceInformation).ServiceVersion + "." + ((ServiceInfo)this.server.ServiceInformation).ServiceBuildNumber;
-                    this.ServerServiceTime.Text = ((ServiceInfo)this.server.ServiceInformation).ServiceStartTime.ToString();
+                    // Version and build are joined with a dot.
+                    this.ServerDriverInfo.Text = this.server.ServiceInformation.DriverVersion + "." + this.server.ServiceInformation.DriverBuildNumber;
+                    this.ServerServiceInfo.Text = this.server.ServiceInformation.ServiceVersion + "." + this.server.ServiceInformation.ServiceBuildNumber;
+                    this.ServerServiceTime.Text = this.server.ServiceInformation.ServiceStartTime.ToString();
                     this.ServerName.Text = this.server.Name;
                     this.ServerNetworks.ItemsSource = this.server.NetworkConnections;
 
