@@ -26,7 +26,7 @@ namespace DorneVik.Shared
         /// row keeps the list it was given.
         /// </summary>
         List<string> targetSharedHosts = new List<string>();
-        CommonUtils cu = new CommonUtils();
+        CommonUtils commonUtils = new CommonUtils();
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {
             // Without this, partners from earlier bound mirrors would pile up in the result.
@@ -79,11 +79,11 @@ namespace DorneVik.Shared
         /// Adds the formatted name/path entry only once, so a partner reached through several
         /// relations shows a single time.
         /// </summary>
-        void SetupTargetSharedSystems(string p1Name, string p1Path)
+        void SetupTargetSharedSystems(string serverName, string path)
         {
-            if (!targetSharedHosts.Contains(cu.formattedString(p1Name, p1Path)))
+            if (!targetSharedHosts.Contains(commonUtils.formattedString(serverName, path)))
             {
-                targetSharedHosts.Add(cu.formattedString(p1Name, p1Path));
+                targetSharedHosts.Add(commonUtils.formattedString(serverName, path));
             }
         }
     }

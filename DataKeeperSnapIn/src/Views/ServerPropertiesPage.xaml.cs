@@ -45,7 +45,7 @@ namespace DorneVik.Views
         /// <summary>
         /// Commonly used functions
         /// </summary>
-        private CommonUtils cu = new CommonUtils();
+        private CommonUtils commonUtils = new CommonUtils();
         #endregion
 
         #region Constructor
@@ -80,13 +80,13 @@ namespace DorneVik.Views
             EvalResources();
         }
 
-        private void SetupSharedSystems(String p1Name, String p1Path)
+        private void SetupSharedSystems(String serverName, String path)
         {
             // The formatted string is the duplicate key, so a host and path reached through
             // several relationships is listed once.
-            if (!sharedHosts.Contains(cu.formattedStringNoSpaces(p1Name, p1Path)))
+            if (!sharedHosts.Contains(commonUtils.formattedStringNoSpaces(serverName, path)))
             {
-                sharedHosts.Add(cu.formattedStringNoSpaces(p1Name, p1Path));
+                sharedHosts.Add(commonUtils.formattedStringNoSpaces(serverName, path));
             }
         }
 
