@@ -99,9 +99,9 @@ namespace DorneVik.Dialogs
                         {
                             firstVolume.Filter = sourceFilter;
                         }
-                        foreach (var p in cp.FirstVolume.Server.NetworkConnections)
+                        foreach (var connection in cp.FirstVolume.Server.NetworkConnections)
                         {
-                            firstVolume.AddNetwork (p);
+                            firstVolume.AddNetwork (connection);
                         }
                         var found = false;
                         foreach (VolumeX volume in listSource)
@@ -143,9 +143,9 @@ namespace DorneVik.Dialogs
                         {
                             secondVolume.MainVolume = true;
                         }
-                        foreach (var kp in cp.SecondVolume.Server.NetworkConnections)
+                        foreach (var connection in cp.SecondVolume.Server.NetworkConnections)
                         {
-                            secondVolume.AddNetwork (kp);
+                            secondVolume.AddNetwork (connection);
                         }
                         var found = false;
                         foreach (VolumeX volume in listTarget)
