@@ -91,7 +91,6 @@ namespace DorneVik.Dialogs {
 		}
 
 		private void OnFilterMirror(object sender, FilterEventArgs e) {
-			var type = e.Item;
 		}
 
 		#endregion *******************************************************************
