@@ -20,7 +20,7 @@ Public Class FormLicenseFile
 
     End Sub
 
-    Private Sub ButtonCloseLickFileForm_Click(sender As Object, e As EventArgs) Handles ButtonCloseLicFileForm.Click
+    Private Sub ButtonCloseLicFileForm_Click(sender As Object, e As EventArgs) Handles ButtonCloseLicFileForm.Click
         Me.Close()
     End Sub
 
@@ -76,7 +76,7 @@ Public Class FormLicenseFile
     ''' The separator runs from x=20 to 662, matching the list box edges (20 + 642 = 662), and sits
     ''' at y=128, just below the header panels.
     ''' </summary>
-    Private Sub FormMain_PaintLine(sender As Object, e As PaintEventArgs) Handles Me.Paint
+    Private Sub FormLicenseFile_PaintLine(sender As Object, e As PaintEventArgs) Handles Me.Paint
         'Declare a new pen.
         Dim pen1 As New Pen(Color.Black, 1)
         'Draw line to screen.

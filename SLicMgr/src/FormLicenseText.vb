@@ -3,7 +3,7 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 
 Public Class FormLicenseText
 
-    Private Sub Form3_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FormLicenseText_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         TextBoxLicenseEntry.Text = rm.GetString("S159_Enter_TORRITOR_LicKey_Here")
         ' Selecting the whole placeholder lets typing or pasting replace it.
         TextBoxLicenseEntry.SelectionStart = 0
