@@ -451,7 +451,7 @@ namespace DorneVik.DataKeeper
             MirrorContainerStatus mirrorStatus = MirrorContainerStatus.MissingMirror;
             bool PAUSED = false;
             bool BROKEN = false;
-            bool RESYNCCING = false;
+            bool RESYNCING = false;
             bool RESYNC_PENDING = false;
             bool ACTIVE = false;
             bool HAS_MIRRORS = false;
@@ -469,7 +469,7 @@ namespace DorneVik.DataKeeper
                         PAUSED = true;
                         break;
                     case MirrorState.Resyncing:
-                        RESYNCCING = true;
+                        RESYNCING = true;
                         break;
                     case MirrorState.ResyncPending:
                         RESYNC_PENDING = true;
@@ -501,7 +501,7 @@ namespace DorneVik.DataKeeper
             {
                 mirrorStatus = MirrorContainerStatus.ResyncPending;
             }
-            else if (RESYNCCING)
+            else if (RESYNCING)
             {
                 mirrorStatus = MirrorContainerStatus.Resyncing;
             }
