@@ -631,7 +631,7 @@ namespace DorneVik.DataKeeper.SDR
                     }
 
                     foreach (ConfigError errToRem in configErrors.Where(
-                         configError => errsToRemove.Any(error => configError.Text.Contains((string)error))).ToList())
+                         configError => errsToRemove.Any(error => configError.Text.Contains(error))).ToList())
                     {
                         configErrors.Remove(errToRem);
                     }
