@@ -694,11 +694,11 @@ namespace DorneVik.DataKeeper.SDR
         {
             List<IMirror> result = new List<IMirror>();
 
-            foreach (IJob jobb in Jobs)
+            foreach (IJob job in Jobs)
             {
                 // Split-brain means both ends report themselves as Source. Pairs where both
                 // volumes are WSFC volumes are not counted.
-                var sbs = from mir in jobb.Mirrors
+                var sbs = from mir in job.Mirrors
                           where (mir.Source.MirrorRole == MirrorRole.Source &&
                                   mir.Target.MirrorRole == MirrorRole.Source)
                                   && (!mir.Source.IsWSFCVolume || !mir.Target.IsWSFCVolume)
