@@ -231,17 +231,17 @@ namespace DorneVik.DataKeeper.SDR
         {
             // Convert.ToBoolean is true for any nonzero result, so only the masked bit matters.
             // For example, attributes 0xA0 makes both this and IsWSFCVolume true.
-            get { return Convert.ToBoolean(this.attributes & 0x20); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.LIFEKEEPER); }
         }
 
         public bool IsWSFCVolume
         {
-            get { return Convert.ToBoolean(this.attributes & 0x80); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.WSFC); }
         }
 
         public bool IsSharedVolume
         {
-            get { return Convert.ToBoolean(this.attributes & 0x100); }
+            get { return Convert.ToBoolean(this.attributes & (uint)AttributeFlags.SHARED); }
         }
 
         public uint Attributes
