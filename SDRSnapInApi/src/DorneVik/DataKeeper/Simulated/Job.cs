@@ -236,7 +236,7 @@ namespace DorneVik.DataKeeper.Simulated
             bool resyncingFound = false;
             // Starts true only when the job holds at least one mirror; an empty job reports
             // MissingMirror no matter what else is set.
-            bool mStatusFound = mirrors.Count > 0;
+            bool mirrorsFound = mirrors.Count > 0;
 
             // iterate through the mirrors to check errors
             foreach (IMirror mirror in this.mirrors)
@@ -259,7 +259,7 @@ namespace DorneVik.DataKeeper.Simulated
 
             // Precedence is fixed: MissingMirror, then Broken, then Paused, then Resyncing, else
             // Mirroring. One broken mirror among three paused ones gives Broken.
-            if (mStatusFound == false)
+            if (mirrorsFound == false)
                 newStatus = MirrorContainerStatus.MissingMirror;
             else if (brokenFound)
                 newStatus = MirrorContainerStatus.Broken;                
