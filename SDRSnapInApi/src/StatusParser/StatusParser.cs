@@ -289,12 +289,12 @@ namespace StatusParser {
 			// The same domain pair can be added more than once here, once for each key endpoint it
 			// loosely contains. The caller's Remove only takes out one occurrence per call, and
 			// the next round searches only what remains.
-			foreach( Pair zero in search_keys ) {
-				log.DebugFormat( "Examining Key Pair - {0}", zero.ToString() );
-				foreach( Endpoint one in zero ) {
+			foreach( Pair key in search_keys ) {
+				log.DebugFormat( "Examining Key Pair - {0}", key.ToString() );
+				foreach( Endpoint key_endpt in key ) {
 					foreach( Pair other in search_domain ) {
 						log.DebugFormat( "Examining Domain Pair - {0}", other.ToString() );
-						if( other.LooselyContains( one ) ) {
+						if( other.LooselyContains( key_endpt ) ) {
 							log.DebugFormat( "Adding Pair - {0}", other.ToLogFriendlyString() );
 							found_pairs.Add( other );
 						}
